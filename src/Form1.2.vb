@@ -367,8 +367,10 @@ uscita:
         UpgradeDaInserire = OpenFileDialog1.FileName
     End Sub
 
-    Public Function CheckAck(ByVal MyAdd As String) As Boolean
+    Public Function CheckAck(Optional ByVal MyAdd As String = Nothing) As Boolean
         Dim MyAck As String
+        ' Senza indirizzo si cerca l'ack del destinatario dell'ultimo SendHeader
+        If MyAdd Is Nothing Then MyAdd = DestCcTalkPrec
         ' An ack is destination 01, length 00, source MyAdd, header 00, then the checksum; for
         ' MyAdd "FA" the pattern is "*0100FA00??". With no trailing wildcard the ack must be the
         ' last bytes received.

@@ -84,7 +84,7 @@ Partial Public Class Form1
             Lung = -1
             ' This starts RxByte as an empty array, so the first byte read lands at index 0.
             ReDim Preserve RxByte(Lung)
-            Counter = Timer
+            Counter = DateAndTime.Timer
             Me.SerialPort1.Write(myByts, 0, myByts.Length)
             Me.Counter = Me.Counter + 1
             ScriviNelTerminal(0, " > " & HexConv(myByts(0), 2, False))
@@ -103,7 +103,7 @@ Partial Public Class Form1
                         If HexConv(RxByte(Lung), 2, False) = "30" Then Me.SerialPort1.BaudRate = 38400
                         Exit Do
                     Else
-                        If Timer - Counter >= 0.5 And Me.SerialPort1.BytesToRead = 0 Then
+                        If DateAndTime.Timer - Counter >= 0.5 And Me.SerialPort1.BytesToRead = 0 Then
                             Exit Do
                         End If
                     End If
@@ -177,7 +177,7 @@ repeat_out:
                     ScriviNelTerminal(0, " > " & ErrInt)
                 End If
 
-                Counter = Timer
+                Counter = DateAndTime.Timer
                 Me.SerialPort1.Write(myByts, 0, myByts.Length)
 
             Catch ex As Exception
@@ -217,7 +217,7 @@ repeat_out:
                 End If
 
                 Application.DoEvents()
-                FrecAct = Timer
+                FrecAct = DateAndTime.Timer
 
                 If K = 1 Then Accendi = 10 Else Accendi = 1
                 ' The timeout is 10 s for the first line and 1 s for the others, counted from the

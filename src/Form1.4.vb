@@ -359,6 +359,7 @@ findoptErr:
             'Se non c'è nessun file di configurazione del file di upgrade
             Return ""
         End If
+        Return My.Computer.FileSystem.GetFiles(PercorsoFile, FileIO.SearchOption.SearchTopLevelOnly, "*.hex")(0)
     End Function
 #End Region
 

@@ -436,9 +436,10 @@ lista_articoli:
 
             If SelezioneAutomatica Then
             ElseIf SlaveAddress = "" Then
+                Dim FileFirmware As String = UpgradeDaInserire
                 If ForzaUpgrade() Then
-                    If IsEmpty(UpgradeDaInserire) = False Then
-                        Dim percorsoFile As String = EstraiPercorso(UpgradeDaInserire)
+                    If IsEmpty(FileFirmware) = False Then
+                        Dim percorsoFile As String = EstraiPercorso(FileFirmware)
                         Try
                             If My.Computer.FileSystem.GetFiles(percorsoFile, FileIO.SearchOption.SearchTopLevelOnly, "*.xbm").Count > 1 Then
 

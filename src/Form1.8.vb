@@ -2,6 +2,7 @@ Imports Microsoft.VisualBasic.FileIO
 Imports System.IO.Ports
 Imports System.Text
 
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
@@ -251,7 +252,7 @@ Partial Public Class Form1
 
     End Function
 
-    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
 
         ' Any error while saving the configuration is swallowed, so closing the form always
         ' proceeds.
@@ -263,6 +264,9 @@ Partial Public Class Form1
         End Try
 
     End Sub
+
+    'Richiesto da Progettazione Windows Form
+    Private components As System.ComponentModel.IContainer
 
     'Form esegue l'override del metodo Dispose per pulire l'elenco dei componenti.
     <System.Diagnostics.DebuggerNonUserCode()> _

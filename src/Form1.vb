@@ -58,7 +58,7 @@ Partial Public Class Form1
     Friend WithEvents CheckBoxLocalEcho As System.Windows.Forms.CheckBox
     Friend WithEvents ComboBoxCom As System.Windows.Forms.ComboBox
 
-    Private Sub Form1_Load(sender As System.Object, e As System.EventArgs)
+    Private Sub Form1_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         Me.Text = "Aggiornamento schede e hopper Bratevia v" & Application.ProductVersion
         Log.Msg("--------------------- ", True)
         Log.Msg("Aggiornamento schede e hopper Bratevia v" & Application.ProductVersion, True)
@@ -83,7 +83,7 @@ Partial Public Class Form1
         Do
             ' Strips characters until the path ends in a backslash, so PercorsoEXE keeps its
             ' trailing "\".
-            If Mid(PercorsoEXE, PercorsoEXE.Length, 1) Like "\" Then Exit Do
+            If Mid(PercorsoEXE, PercorsoEXE.Length, 1) Like "[\/]" Then Exit Do
             PercorsoEXE = Mid(PercorsoEXE, 1, PercorsoEXE.Length - 1)
         Loop
 
@@ -372,7 +372,7 @@ Partial Public Class Form1
         Loop
     End Sub
 
-    Private Sub Form1_FormClosed(sender As System.Object, e As System.Windows.Forms.FormClosedEventArgs)
+    Private Sub Form1_FormClosed(sender As System.Object, e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
         'user ferma il programma
         TrasferisciimeiFtp()
 
@@ -541,7 +541,7 @@ Partial Public Class Form1
             Application.DoEvents()
             ' Returns the text before the last backslash, or "" if there is none. Example:
             ' "C:\a\b.exe" gives "C:\a".
-            If Mid(Destinazione, Ind, 1) = "\" Then
+            If Mid(Destinazione, Ind, 1) Like "[\/]" Then
                 Destinazione = Mid(Destinazione, 1, Ind - 1)
                 Exit For
             Else
@@ -563,7 +563,7 @@ Partial Public Class Form1
             For Ind1 = Percorso.Length To 1 Step -1
 
                 'scorro Percorso a ritroso
-                If Mid(Percorso, Ind1, 1) = "\" Then
+                If Mid(Percorso, Ind1, 1) Like "[\/]" Then
                     Exit For
                 End If
                 EstraiFile = Mid(Percorso, Ind1, 1) & EstraiFile

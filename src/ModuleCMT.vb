@@ -760,4 +760,69 @@ fine:
         Return False
     End Function
 
+    ' Area del logo, la stessa che ScriviLogoH7 cancella
+    Private Const INDIRIZZO_AREA_LOGO As Long = 2499805184
+    Private Const DIMENSIONE_AREA_LOGO As Integer = 65536
+
+    ''' <summary>
+    ''' File caricato per la scrittura in flash: i suoi byte così come sono e l'indirizzo a cui
+    ''' vanno.
+    ''' </summary>
+    Private H7_DatiCaricati() As Byte
+    Private H7_IndirizzoCaricato As Long
+
+    Public Function H7_LoadLogoDaFile(ByVal nomeFile As String) As Boolean
+        ' Un logo più grande della sua area non viene caricato
+        If Not H7_LoadImmagineDaFile(nomeFile, INDIRIZZO_AREA_LOGO) Then Return False
+        Return H7_DatiCaricati.Length <= DIMENSIONE_AREA_LOGO
+    End Function
+
+    Public Function H7_LoadImmagineDaFile(ByVal nomeFile As String, ByVal indirizzo As Long) As Boolean
+        Try
+            H7_DatiCaricati = IO.File.ReadAllBytes(nomeFile)
+            H7_IndirizzoCaricato = indirizzo
+            Return True
+        Catch ex As Exception
+            Log.Ex("H7_LoadImmagineDaFile", ex)
+            H7_DatiCaricati = Nothing
+        End Try
+        Return False
+    End Function
+
+    Public Function H7_GetNumeroByteImmagineCaricata() As Integer
+        If H7_DatiCaricati Is Nothing Then Return 0
+        Return H7_DatiCaricati.Length
+    End Function
+
+    ''' <summary>
+    ''' Prepara in dati i prossimi byte, al massimo maxByte, per l'indirizzo chiesto. Restituisce
+    ''' quanti sono, 0 a file tutto inviato, meno di 0 per un indirizzo fuori dal file.
+    ''' </summary>
+    Public Function H7_PreparaNextDatiDaInviareImmagine(ByRef dati() As Byte, ByVal indirizzo As Long, ByVal maxByte As Integer) As Integer
+        Dim Offset As Long = indirizzo - H7_IndirizzoCaricato
+        If Offset < 0 Or Offset > H7_GetNumeroByteImmagineCaricata() Then Return -1
+        Dim NumByte As Integer = Math.Min(maxByte, H7_DatiCaricati.Length - Offset)
+        ReDim dati(NumByte - 1)
+        Array.Copy(H7_DatiCaricati, Offset, dati, 0, NumByte)
+        Return NumByte
+    End Function
+
+    ''' <summary>
+    ''' CRC-16 CCITT (polinomio 1021h, partenza FFFFh) di numByte byte da inizio.
+    ''' </summary>
+    Public Function CRC_AreaImmaginiCalcola(ByVal inizio As Long, ByVal numByte As Long, ByVal immagine() As Byte) As UInt16
+        Dim crc As Integer = &HFFFF
+        For i As Long = inizio To inizio + numByte - 1
+            crc = crc Xor (CInt(immagine(i)) << 8)
+            For b As Integer = 1 To 8
+                If (crc And &H8000) <> 0 Then
+                    crc = ((crc << 1) Xor &H1021) And &HFFFF
+                Else
+                    crc = (crc << 1) And &HFFFF
+                End If
+            Next
+        Next
+        Return CUShort(crc)
+    End Function
+
 End Module
