@@ -355,7 +355,7 @@ findoptErr:
 
 #Region "Controlla se il file ElencoSPI.txt e' presente nella cartella"
     Private Function ControllaElencoSPI(ByVal PercorsoFile As String) As String
-        If Not File.Exists(PercorsoFile + "\Configurazione delle programmazioni.txt") Then
+        If Not File.Exists(PercorsoFile + "\configurazione delle programmazioni.txt") Then
             'Se non c'è nessun file di configurazione del file di upgrade
             Return ""
         End If

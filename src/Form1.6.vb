@@ -388,12 +388,10 @@ cancellabuffer:
                 ComboBoxCom.SelectedIndex = contaporte
                 SerialPort1.WriteTimeout = 50
                 SerialPort1.ReadTimeout = 500
-                SerialPort1.ReceivedBytesThreshold = 1
                 SerialPort1.BaudRate = 9600
                 SerialPort1.StopBits = Ports.StopBits.One
                 SerialPort1.Parity = Ports.Parity.None
                 SerialPort1.DataBits = 8
-                SerialPort1.DiscardNull = False
                 SerialPort1.Open()
                 SerialPort1.DiscardInBuffer()
                 SerialPort1.RtsEnable = True

@@ -75,7 +75,7 @@ Partial Public Class Form1
         End If
 
         Dim files As String()
-        files = System.IO.Directory.GetFiles(EstraiPercorso(Application.ExecutablePath) & "\imei")
+        files = System.IO.Directory.GetFiles(EstraiPercorso(Application.ExecutablePath) & "\Imei")
 
         For Each normalFile As String In files
             Dim MyFile As FileInfo = New FileInfo(normalFile)

@@ -472,7 +472,6 @@ Partial Public Class Form1
             SerialPort1.ReadTimeout = 500
 
             'Inizio ricezione dalla porta seriale quando in buffer ci sono almeno lunghezza bytes
-            SerialPort1.ReceivedBytesThreshold = 1
 
             ' Fixed settings of 9600 baud, 8 data bits, no parity and 1 stop bit.
             SerialPort1.BaudRate = 9600 '"9600,n,8,1"
@@ -480,7 +479,6 @@ Partial Public Class Form1
             SerialPort1.Parity = Parity.None
             SerialPort1.DataBits = 8
 
-            SerialPort1.DiscardNull = False
 
             SerialPort1.Open()
             ' Bytes received before opening are dropped. RTS is raised only after the port is
