@@ -10,6 +10,7 @@ CARTELLA_FTP=${1:-$QUI/ftp-ricevuti}
 FTP_PORTA=${FTP_PORTA:-2121}
 FTP_UTENTE=${FTP_UTENTE:-collaudo}
 FTP_PASSWORD=${FTP_PASSWORD:-imei2121}
+[ -f "$QUI/ftp.pid" ] && kill "$(cat "$QUI/ftp.pid")" 2>/dev/null && sleep 0.5
 mkdir -p /server/collaudosoftware/DATI_RW/collaudosap "/server/Produzione Change/4 AAA Hardware 0.0 Freescale" "$CARTELLA_FTP"
 touch /server/collaudosoftware/DATI_RW/collaudosap/sono_in_bratevia.txt
 printf 'UsernameFTP=%s\r\nPasswordFTP=%s\r\nServer=ftp://127.0.0.1:%s\r\n' "$FTP_UTENTE" "$FTP_PASSWORD" "$FTP_PORTA" \
