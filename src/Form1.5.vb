@@ -73,8 +73,8 @@ Partial Public Class Form1
 
 
         ' The item name is appended straight to PercorsoEXE, so PercorsoEXE must already end with
-        ' a path separator. The name is lowercased before any pattern match.
-        Dim Percorso_file = PercorsoEXE & ElencoArticoli.Items(ElencoArticoli.SelectedIndex).ToString.ToLower
+        ' a path separator. Each pattern match lowercases or uppercases the path itself.
+        Dim Percorso_file = PercorsoEXE & ElencoArticoli.Items(ElencoArticoli.SelectedIndex).ToString
         Log.Msg($"Path: {Percorso_file}", True)
 
 
@@ -83,7 +83,7 @@ Partial Public Class Form1
         pacchettoCMT.Clear()
 
 
-        If Percorso_file Like "*correzione*" Then
+        If Percorso_file.ToLower Like "*correzione*" Then
             If AggiornaParametriFGspeedy(Percorso_file) Then
                 Status_Bar(Color.Green, "Termine aggiornamenti automatici!")
                 Console.Beep(400, 1000)

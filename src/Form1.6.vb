@@ -498,7 +498,7 @@ cancellabuffer:
     Private Function IdentiCardUpgrade(ByVal CodiceScheda As String) As String
         IdentiCardUpgrade = ""
         ' An item must be selected in ElencoArticoli, because SelectedIndex is used as an index.
-        Dim percorsoUpgrade As String = (PercorsoEXE) & ElencoArticoli.Items(ElencoArticoli.SelectedIndex).ToString.ToLower
+        Dim percorsoUpgrade As String = (PercorsoEXE) & ElencoArticoli.Items(ElencoArticoli.SelectedIndex).ToString
         Dim Dati() As Object = {}
         Dim MyInput As String = ""
         Dim contaLinee As Integer = -1

@@ -15,6 +15,8 @@ Public Module Programma
     Public MessaggiVisti As New List(Of String)
     ' Cartella da scegliere nella finestra "Sfoglia per cartelle"
     Public CartellaDaScegliere As String
+    ' Indirizzo da scegliere quando il programma mostra l'elenco degli indirizzi
+    Public IndirizzoDaScegliere As String = ""
     ' La cartella del programma (quella del suo eseguibile: qui l'host dei test) e quella dei test
     Public ReadOnly Cartella As String = Path.GetDirectoryName(Application.ExecutablePath)
     Public ReadOnly CartellaTest As String = AppDomain.CurrentDomain.BaseDirectory
@@ -48,6 +50,9 @@ Public Module Programma
     End Sub
 
     Private Sub Rispondi(sender As Object, e As EventArgs)
+        If Istanza IsNot Nothing AndAlso Istanza.ListAddress.Visible AndAlso Istanza.ListAddress.SelectedIndex = -1 Then
+            Istanza.ListAddress.SelectedItem = IndirizzoDaScegliere
+        End If
         For Each Finestra As Form In Application.OpenForms.Cast(Of Form).ToList
             If TypeOf Finestra Is Global.AggiornamentoSchede.Form1 Then
                 If Istanza Is Nothing Then
@@ -152,9 +157,15 @@ Public Module Programma
         Return Enumerable.Range(0, Righe).Select(Function(i) SRecord(i * 16, Enumerable.Range(i, 16).Select(Function(b) CByte(b)).ToArray)).ToArray
     End Function
 
-    Public Sub Seleziona(ByVal f As Global.AggiornamentoSchede.Form1, ByVal Articolo As String)
+    ''' <summary>
+    ''' Sceglie l'articolo nella lista, come un clic, e preme START.
+    ''' </summary>
+    Public Sub Start(ByVal f As Global.AggiornamentoSchede.Form1, ByVal Articolo As String, Optional ByVal Automatica As Boolean? = Nothing)
         Chiama(f, "CaricaListaArticoli")
         f.ElencoArticoli.SelectedItem = Articolo
+        If Automatica.HasValue Then f.CheckBoxScansioneAutomatica.Checked = Automatica.Value
+        f.Terminal.Items.Clear()
+        f.StartUpgrade.PerformClick()
     End Sub
 
 End Module
