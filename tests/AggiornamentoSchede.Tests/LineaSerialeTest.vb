@@ -149,6 +149,114 @@ Public Class LineaSerialeTest
                End Sub)
     End Sub
 
+    <Theory>
+    <InlineData("9999999999", KnownColor.Green)>
+    <InlineData("1000000000", KnownColor.Red)>
+    Public Sub J14_CorreggeIParametriSpeedySeIlFileEValido(ByVal Scadenza As String, ByVal Colore As KnownColor)
+        CreaPacchetto("correzione speedy", False, "parametri.ini",
+                      Scadenza & vbCrLf & "cardanswer=AH34MC_02" & vbCrLf & "03FC=firma" & vbCrLf & "P=0021:7")
+        Esegui(Sub(f)
+                   f.SendHeader("02", "FF", "03002000")
+                   Start(f, "correzione speedy")
+                   Assert.StartsWith("Termine aggiornamenti automatici!", f.Status.Text)
+                   Assert.Equal(Color.FromKnownColor(Colore), f.Status.BackColor)
+                   ' Il byte dispari della coppia 20/21 portato a 0 + 7, solo con il file valido
+                   f.SendHeader("02", "FF", "02002101")
+                   Assert.Equal(If(Colore = KnownColor.Green, 7, 0), f.RxData(0))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J15_ImpostaIlBaudRateConComandiAT()
+        CreaPacchetto("modem baud", False, "ipr.at", "AT+IPR=38400" & vbCrLf & vbCrLf & "AT&W" & vbCrLf)
+        Esegui(Sub(f)
+                   Start(f, "modem baud")
+                   Assert.StartsWith("Aggiornamento boudrate completato!", f.Status.Text)
+                   Assert.Equal(2, f.Terminal.Items.Cast(Of String).Count(Function(r) r Like "* < *OK"))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J17_J18_LeggeLImeiELoTrasmetteViaFtp()
+        Dim Ricevuti As String = Path.Combine(CartellaTest, "ftp-ricevuti")
+        Esegui(Sub(f)
+                   f.LeggiImei.PerformClick()
+                   Assert.Equal("CODICE IMEI: 356938035643809", f.TitoloScheda.Text)
+                   Assert.StartsWith("356938035643809;", File.ReadAllLines(f.NomeFileImeiFTP).Last)
+                   Dim Nome As String = Path.GetFileName(f.NomeFileImeiFTP)
+                   Assert.Matches("^Imei_\d\d_\d\d_.+\.csv$", Nome)
+                   f.ImeiFTP.PerformClick()
+                   Assert.Contains("356938035643809;", File.ReadAllText(Path.Combine(Ricevuti, Nome)))
+                   Assert.False(File.Exists(f.NomeFileImeiFTP))
+                   Assert.True(File.Exists(Path.ChangeExtension(f.NomeFileImeiFTP, ".txt")))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J18_SenzaDatiDiAccessoNonTrasmette()
+        Esegui(Sub(f)
+                   Dim Utente = Campo(f, "UsernameFTP")
+                   Dim Prima As Object = Utente.GetValue(f)
+                   Utente.SetValue(f, "")
+                   f.ImeiFTP.PerformClick()
+                   Utente.SetValue(f, Prima)
+                   Assert.StartsWith("Impossibile proseguire con l'upload FTP: dati di accesso mancanti", f.Status.Text)
+                   Assert.Equal(Color.Red, f.Status.BackColor)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J19_CollaudoHopperMostraLUltimoScambio()
+        Esegui(Sub(f)
+                   f.CollaudoHopper.PerformClick()
+                   Dim Collaudo = Application.OpenForms.OfType(Of Global.AggiornamentoSchede.FormCollaudoHopper).Single
+                   f.SendHeader("03", "FE")
+                   Assert.Equal("030001FEFE", Collaudo.TxTerminal.Text)
+                   Assert.Equal("030001FEFE01000300FC", Collaudo.RxTerminal.Text)
+                   Collaudo.Close()
+               End Sub)
+    End Sub
+
+    <Theory>
+    <InlineData("03", KnownColor.Green)>
+    <InlineData("07", KnownColor.Red)>
+    Public Sub J21_DebugDiceSeLoSlaveHaRisposto(ByVal Indirizzo As String, ByVal Colore As KnownColor)
+        Esegui(Sub(f)
+                   f.SlaveAddress = Indirizzo
+                   f.ButtonDebug.Visible = True
+                   f.ButtonDebug.PerformClick()
+                   f.ButtonDebug.Visible = False
+                   Assert.Equal(Color.FromKnownColor(Colore), f.Status.BackColor)
+                   Assert.Contains("slave " & Indirizzo, f.Status.Text)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NessunaRispostaNonEAckNeHopperVuoto()
+        Esegui(Sub(f)
+                   f.SlaveAddress = "07"
+                   Assert.False(f.AspettaFineSpalettamento())
+                   Assert.False(f.TxFactoryPwd(New Byte(5) {}, True))
+                   f.SlaveAddress = "03"
+                   Assert.True(f.AspettaFineSpalettamento())
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NakDelSeparatoreSenzaPassword()
+        Esegui(Sub(f)
+                   f.SlaveAddress = "02"
+                   f.SendHeader("02", "01")
+                   f.SendHeader("02", "FF", "0ACC00")
+                   Assert.True(f.CheckNack())
+                   Assert.False(f.CheckAck())
+                   Assert.True(f.TxFactoryPwd(New Byte(5) {}, True))
+                   f.SendHeader("02", "FF", "0ACC00")
+                   Assert.False(f.CheckNack())
+                   Assert.Equal(&H83, f.RxData(0))
+               End Sub)
+    End Sub
+
     <Fact>
     Public Sub J7_SRecordErratoRipetutoFinoAlRifiuto()
         Dim Cartella As String = CreaPacchetto("firmware errato", False)
