@@ -258,7 +258,7 @@ Partial Public Class Form1
         ' Drops the last four characters, taken as the ".Alb" extension. "Hopper 12.Alb" is
         ' extracted to "<startup>\Hopper 12".
         Cartella = Mid(Cartella, 1, Cartella.Length - 4)
-        Cartella = Application.StartupPath & "\" & Cartella
+        Cartella = Path.Combine(Application.StartupPath, Cartella)
         Try
             ' The previous copy is removed first, so files missing from the new package do not
             ' survive. A missing folder is ignored.

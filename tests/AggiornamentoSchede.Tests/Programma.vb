@@ -34,6 +34,7 @@ Public Module Programma
         AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() CartelleCreate.ForEach(Sub(c) If Directory.Exists(c) Then Directory.Delete(c, True))
         Dim Ftp As Process = Process.Start(New ProcessStartInfo("bash", """" & Path.Combine(Radice, "stubs", "condivisione.sh") & """ """ & Path.Combine(CartellaTest, "ftp-ricevuti") & """") With {.UseShellExecute = False})
         Ftp.WaitForExit()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
         CartelleCreate.Add(Path.Combine(Cartella, "Imei"))
         CreaPacchetto("hopper avvio", True)
         ThreadUI = New Threading.Thread(
