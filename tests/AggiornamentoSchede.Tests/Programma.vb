@@ -36,7 +36,7 @@ Public Module Programma
         Ftp.WaitForExit()
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
         CartelleCreate.Add(Path.Combine(Cartella, "Imei"))
-        CreaPacchetto("hopper avvio", True)
+        CreaPacchetto("scheda avvio", True)
         ThreadUI = New Threading.Thread(
             Sub()
                 Dim Risponditore As New Windows.Forms.Timer With {.Interval = 100}
@@ -115,7 +115,15 @@ Public Module Programma
     ''' </summary>
     Public Sub LineaConSchede(ByVal FileSchede As String)
         Avvia()
-        If FileLinea = FileSchede AndAlso Not Linea.HasExited Then Exit Sub
+        If FileLinea <> FileSchede OrElse Linea.HasExited Then AvviaStandIn(FileSchede)
+        Esegui(Sub(f)
+                   If f.SerialPort1.IsOpen Then Exit Sub
+                   f.ComboBoxCom.SelectedItem = "COM1"
+                   f.ConfermaSeriale1.PerformClick()
+               End Sub)
+    End Sub
+
+    Private Sub AvviaStandIn(ByVal FileSchede As String)
         Esegui(Sub(f) If f.SerialPort1.IsOpen Then f.SerialPort1.Close())
         If Linea IsNot Nothing AndAlso Not Linea.HasExited Then Linea.Kill()
         Dim Com1 As String = Path.Combine(Environment.CurrentDirectory, "COM1")
@@ -126,10 +134,6 @@ Public Module Programma
             Threading.Thread.Sleep(100)
         Loop
         Threading.Thread.Sleep(1500)
-        Esegui(Sub(f)
-                   f.ComboBoxCom.SelectedItem = "COM1"
-                   f.ConfermaSeriale1.PerformClick()
-               End Sub)
     End Sub
 
     ''' <summary>
