@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' I lavori che non passano dalla linea: pacchetti .Alb, scelta dell'articolo, terminale e
 ''' opzioni, chiusura.
@@ -70,11 +68,13 @@ Public Class PacchettiEFinestraTest
     End Sub
 
     <Fact>
-    Public Sub J22_ChiusuraSalvaLaConfigurazioneETrasmetteGliImei()
+    Public Sub J18_J22_AvvioEChiusuraTrasmettonoGliImei_LaChiusuraSalvaLaConfigurazione()
         Avvia()
         Dim Eseguibile As String = Path.Combine(Radice, "src", "bin", "Debug", "net48")
         Dim Configurazione As String = Path.Combine(Eseguibile, "Configurazione.txt")
         File.Delete(Configurazione)
+        Directory.CreateDirectory(Path.Combine(Eseguibile, "Imei"))
+        File.WriteAllText(Path.Combine(Eseguibile, "Imei", "Imei_avvio.csv"), "123456789012345;16/12/2026 09:00:00")
         ' La finestra del programma dei test si nasconde: sullo schermo resta solo quella avviata qui
         Esegui(Sub(f) f.Visible = False)
         Dim Programma As Process = Process.Start(New ProcessStartInfo("mono", "AggiornamentoSchede.exe") With {.WorkingDirectory = Eseguibile, .UseShellExecute = False})
@@ -82,6 +82,9 @@ Public Class PacchettiEFinestraTest
             ' "No" alla domanda iniziale
             Assert.Equal("", Comando("/usr/bin/python3", """" & Path.Combine(Radice, "tests", "finestra.py") & """ no"))
             Threading.Thread.Sleep(3000)
+            ' All'avvio parte l'upload dei file IMEI rimasti
+            Assert.True(File.Exists(Path.Combine(CartellaTest, "ftp-ricevuti", "Imei_avvio.csv")))
+            Assert.True(File.Exists(Path.Combine(Eseguibile, "Imei", "Imei_avvio.txt")))
             Dim Csv As String = Path.Combine(Eseguibile, "Imei", "Imei_chiusura.csv")
             File.WriteAllText(Csv, "123456789012345;16/12/2026 10:00:00")
             Comando("/usr/bin/python3", """" & Path.Combine(Radice, "tests", "finestra.py") & """ chiudi ""Aggiornamento schede""")

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -30,8 +28,13 @@ Public Module Programma
 
     Public Sub Avvia()
         If ThreadUI IsNot Nothing Then Exit Sub
-        ' A fine test si tolgono le cartelle create accanto all'eseguibile
-        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() CartelleCreate.ForEach(Sub(c) If Directory.Exists(c) Then Directory.Delete(c, True))
+        ' A fine test si tolgono le cartelle create accanto all'eseguibile e si fermano gli stand-in
+        AddHandler AppDomain.CurrentDomain.DomainUnload,
+            Sub()
+                CartelleCreate.ForEach(Sub(c) If Directory.Exists(c) Then Directory.Delete(c, True))
+                If Linea IsNot Nothing AndAlso Not Linea.HasExited Then Linea.Kill()
+                Process.Start("bash", "-c ""kill $(cat '" & Path.Combine(Radice, "stubs", "ftp.pid") & "')""").WaitForExit()
+            End Sub
         Dim Ftp As Process = Process.Start(New ProcessStartInfo("bash", """" & Path.Combine(Radice, "stubs", "condivisione.sh") & """ """ & Path.Combine(CartellaTest, "ftp-ricevuti") & """") With {.UseShellExecute = False})
         Ftp.WaitForExit()
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
