@@ -81,8 +81,11 @@ Public Class PacchettiEFinestraTest
         Try
             ' "No" alla domanda iniziale
             Assert.Equal("", Comando("/usr/bin/python3", """" & Path.Combine(Radice, "tests", "finestra.py") & """ no"))
-            Threading.Thread.Sleep(3000)
             ' All'avvio parte l'upload dei file IMEI rimasti
+            Dim Limite As Date = Now.AddSeconds(20)
+            Do Until File.Exists(Path.Combine(Eseguibile, "Imei", "Imei_avvio.txt")) Or Now > Limite
+                Threading.Thread.Sleep(200)
+            Loop
             Assert.True(File.Exists(Path.Combine(CartellaTest, "ftp-ricevuti", "Imei_avvio.csv")))
             Assert.True(File.Exists(Path.Combine(Eseguibile, "Imei", "Imei_avvio.txt")))
             Dim Csv As String = Path.Combine(Eseguibile, "Imei", "Imei_chiusura.csv")
