@@ -32,6 +32,7 @@ Public Module Programma
         AddHandler AppDomain.CurrentDomain.DomainUnload,
             Sub()
                 CartelleCreate.ForEach(Sub(c) If Directory.Exists(c) Then Directory.Delete(c, True))
+                File.Delete(Path.Combine(Cartella, "Configurazione.txt"))
                 If Linea IsNot Nothing AndAlso Not Linea.HasExited Then Linea.Kill()
                 Process.Start("bash", "-c ""kill $(cat '" & Path.Combine(Radice, "stubs", "ftp.pid") & "')""").WaitForExit()
             End Sub
