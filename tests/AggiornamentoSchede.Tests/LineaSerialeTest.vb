@@ -14,10 +14,6 @@ Public Class LineaSerialeTest
                End Sub)
     End Sub
 
-    Private Function Stato(ByVal f As Global.AggiornamentoSchede.Form1) As String
-        Return f.Status.Text
-    End Function
-
     <Fact>
     Public Sub J4_ApriPortaSeriale()
         Esegui(Sub(f)
