@@ -376,7 +376,7 @@ Partial Public Class Form1
         'user ferma il programma
         TrasferisciimeiFtp()
 
-        ' Shutdown continues past any error, and End terminates the process.
+        ' Shutdown continues past any error; the process ends once the main form has closed.
         On Error Resume Next
         TimerTestHw.Enabled = False
         CheckCTS.Enabled = False
@@ -384,7 +384,6 @@ Partial Public Class Form1
         SerialPort1.DiscardInBuffer()
         SerialPort1.DiscardOutBuffer()
         Application.DoEvents()
-        End
     End Sub
 
     Private Function Destinazione(ByVal Percorso As String)

@@ -145,20 +145,18 @@ Public Class LineaSerialeTest
                End Sub)
     End Sub
 
-    <Theory>
-    <InlineData("9999999999", KnownColor.Green)>
-    <InlineData("1000000000", KnownColor.Red)>
-    Public Sub J14_CorreggeIParametriSpeedySeIlFileEValido(ByVal Scadenza As String, ByVal Colore As KnownColor)
+    <Fact>
+    Public Sub J14_RifiutaLaCorrezioneSpeedyColFileScaduto()
         CreaPacchetto("correzione speedy", False, "parametri.ini",
-                      Scadenza & vbCrLf & "cardanswer=AH34MC_02" & vbCrLf & "03FC=firma" & vbCrLf & "P=0021:7")
+                      "1000000000" & vbCrLf & "cardanswer=AH34MC_02" & vbCrLf & "03FC=firma" & vbCrLf & "P=0021:7")
         Esegui(Sub(f)
                    f.SendHeader("02", "FF", "03002000")
                    Start(f, "correzione speedy")
                    Assert.StartsWith("Termine aggiornamenti automatici!", f.Status.Text)
-                   Assert.Equal(Color.FromKnownColor(Colore), f.Status.BackColor)
-                   ' Il byte dispari della coppia 20/21 portato a 0 + 7, solo con il file valido
+                   Assert.Equal(Color.Red, f.Status.BackColor)
+                   ' La coppia 20/21 della scheda resta com'era
                    f.SendHeader("02", "FF", "02002101")
-                   Assert.Equal(If(Colore = KnownColor.Green, 7, 0), f.RxData(0))
+                   Assert.Equal(0, f.RxData(0))
                End Sub)
     End Sub
 

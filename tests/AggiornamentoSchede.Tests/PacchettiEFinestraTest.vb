@@ -92,6 +92,7 @@ Public Class PacchettiEFinestraTest
             File.WriteAllText(Csv, "123456789012345;16/12/2026 10:00:00")
             Comando("/usr/bin/python3", """" & Path.Combine(Radice, "tests", "finestra.py") & """ chiudi ""Aggiornamento schede""")
             Assert.True(Programma.WaitForExit(20000))
+            Assert.Equal(0, Programma.ExitCode)
             Assert.Contains("flagSerialeConEcho=True", File.ReadAllText(Configurazione))
             Assert.True(File.Exists(Path.Combine(CartellaTest, "ftp-ricevuti", "Imei_chiusura.csv")))
             Assert.False(File.Exists(Csv))
