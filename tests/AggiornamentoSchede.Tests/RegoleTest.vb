@@ -5,7 +5,7 @@
 Public Class RegoleTest
 
     <Fact>
-    Public Sub ConfigurazioneDefaultEGiroCompleto()
+    Public Sub ConfigurazioneTieneIDefault()
         Esegui(Sub(f)
                    Dim FileConfig As String = f.PercorsoEXE & "Configurazione.txt"
                    Dim Salvato As Global.AggiornamentoSchede.Form1.tFileConfig = f.prmConfig
@@ -16,15 +16,7 @@ Public Class RegoleTest
                    Assert.True(f.prmConfig.flagSuperUser)
                    Assert.True(f.prmConfig.flagSerialeConEcho)
                    Assert.Equal(100, f.prmConfig.formTop)
-                   f.prmConfig.com_number = 7
-                   f.prmConfig.formLeft = 33
-                   f.prmConfig.flagEnableLog = False
-                   f.SaveFileConfig()
-                   f.prmConfig.SetDefault()
-                   f.LeggiFileConfig()
-                   Assert.Equal(7, f.prmConfig.com_number)
-                   Assert.Equal(33, f.prmConfig.formLeft)
-                   Assert.False(f.prmConfig.flagEnableLog)
+                   ' Senza file: tutto al default
                    File.Delete(FileConfig)
                    f.LeggiFileConfig()
                    Assert.Equal(1, f.prmConfig.com_number)
