@@ -256,7 +256,7 @@ uscita:
 
     ''' <summary>
     ''' Returns what the board sends back to the single byte 86, without its first byte, or "" when
-    ''' SendHeader gets no answer or every attempt times out.
+    ''' SendHeader gets no answer, the port cannot be reopened or every attempt times out.
     ''' </summary>
     Public Function CheckCard() As String
         Dim NumRx As Short
@@ -282,8 +282,8 @@ uscita:
         Risposta = SendHeader("FA", "FF", "06", 50, False, 150)
         If Risposta = "" Then Exit Function
 
-        ' CMT_ARM1 gets its port closed and reopened with pauses around it; a failure in either
-        ' step is ignored.
+        ' CMT_ARM1 gets its port closed and reopened with pauses around it; a failure to close is
+        ' ignored, one to reopen ends the check as if the board had not answered.
         If tipo_di_dispositivo_da_aggiornare = TIPI_DI_DISPOSITIVI_GESTITI.CMT_ARM1 Then
             Aspetta(100)
             Try
@@ -294,6 +294,9 @@ uscita:
             Try
                 SerialPort1.Open()
             Catch ex As Exception
+                Status_Bar(Drawing.Color.Red, "Impossibile aprire la " & SerialPort1.PortName)
+                NonRisponde = True
+                Exit Function
             End Try
         End If
         mycolore = Drawing.Color.Yellow
@@ -355,7 +358,7 @@ uscita:
         Application.DoEvents()
     End Function
 
-    Private Sub SelezionaFwManualmente(Optional ByVal PerInit As String = "", Optional ByVal MyExt As String = ".u19")
+    Private Sub SelezionaFwManualmente(Optional ByVal PerInit As String = "", Optional ByVal MyExt As String = "u19")
         Dim mAppend As Boolean
         OpenFileDialog1.FileName = ""
         OpenFileDialog1.Title = "Selezionare un file per l'upgrade"
@@ -655,7 +658,7 @@ failed:
         RispostaHx = ""
         NonRisponde = True
 FINE:
-        If SerialPort1.IsOpen Then NonRisponde = False
+        If SendHeader <> "" Then NonRisponde = False
     End Function
 #End Region
 End Class

@@ -447,6 +447,7 @@ repeat_out:
                             SlaveAddress = ""
                         Else
                             Status_Bar(Color.Red, "Impossibile aggiornare l'articolo selezionato")
+                            Me.SonoMaster = False
                             Exit Function
                         End If
                     End If
@@ -460,6 +461,7 @@ repeat_out:
                             SlaveAddress = ""
                         Else
                             Status_Bar(Color.Red, "Impossibile aggiornare l'articolo selezionato")
+                            Me.SonoMaster = False
                             Exit Function
                         End If
                     End If
@@ -476,6 +478,7 @@ repeat_out:
                             SlaveAddress = ""
                         Else
                             Status_Bar(Color.Red, "Impossibile aggiornare l'articolo selezionato")
+                            Me.SonoMaster = False
                             Exit Function
                         End If
                     End If

@@ -79,6 +79,7 @@ Partial Public Class Form1
 
 
         If Not AspettaFineSpalettamento() Then
+            Risp = False
             Return Risp
         End If
 
@@ -133,7 +134,7 @@ Partial Public Class Form1
             FileOpen(10, FileUpgrade, OpenMode.Input)
         Catch
             Status_Bar(Color.Magenta, ErrorToString(Err.Number))
-            Return Risp
+            GoTo findoptErr
         End Try
         Do
             System.Windows.Forms.Application.DoEvents()
@@ -152,6 +153,7 @@ Partial Public Class Form1
         ' FileClose with no arguments closes every file opened with FileOpen, including file 10.
         FileClose()
         'Ho letto tutto il file
+        If fine < 0 Then GoTo findoptErr
         ProgressBar1.Value = 0
         ProgressBar1.Maximum = fine
         max = fine
@@ -289,7 +291,9 @@ findopt:
         ProgressBar1.Value = ProgressBar1.Maximum
         Return Risp
 findoptErr:
-        ' The session is closed with 0AEA00 on every early exit, with one try and a 50 ms timeout.
+        ' The session is closed with 0AEA00 on every early exit, with one try and a 50 ms timeout,
+        ' and the update counts as failed.
+        Risp = False
         Risposta = SendHeader(SlaveAddress, "FF", "0AEA00", 50, False, 1)
         ProgressBar1.Value = ProgressBar1.Maximum
         Return Risp
@@ -389,11 +393,12 @@ findoptErr:
             ScriviNelTerminal(0, " > " & AppoggioChar)
             SerialPort1.Write(TxByte, 0, txSize)
             Aspetta(25)
-            ' DateAndTime.Timer counts seconds since midnight. The 0.5 limit is in seconds.
+            ' DateAndTime.Timer counts seconds since midnight. The 0.5 limit is in seconds; the
+            ' difference is taken modulo a day, so it stays right across midnight.
             TimerPerLaRisposta = DateAndTime.Timer
             ' Collection always runs for the full half second after the 25 ms pause. A reply that
             ' arrives later is left in the buffer, and the next call discards it.
-            While DateAndTime.Timer - TimerPerLaRisposta <= 0.5
+            While (DateAndTime.Timer - TimerPerLaRisposta + 86400) Mod 86400 <= 0.5
                 If SerialPort1.BytesToRead > 0 Then
                     Trasmessi += 1
                     Dim Letto As Byte

@@ -444,13 +444,17 @@ lista_articoli:
                             If My.Computer.FileSystem.GetFiles(percorsoFile, FileIO.SearchOption.SearchTopLevelOnly, "*.xbm").Count > 1 Then
 
                                 GeneraImmagineEEprom(percorsoFile)
-                                ProgrammaEEprom()
-                                Status_Bar(Color.Yellow, "Update eeprom terminato, riavvia la scheda")
+                                If ProgrammaEEprom() Then
+                                    Status_Bar(Color.Yellow, "Update eeprom terminato, riavvia la scheda")
+                                Else
+                                    EsitoAggiornamenti = False
+                                End If
                             End If
 
 
                         Catch ex As Exception
                             Log.Ex("", ex)
+                            EsitoAggiornamenti = False
                         End Try
                     End If
                 Else

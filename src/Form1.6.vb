@@ -137,7 +137,7 @@ nextpolling:
             FileOpen(10, (UpgradeDaInserire), OpenMode.Input)
         Catch
             Status_Bar(Color.Magenta, ErrorToString(Err.Number))
-            Exit Function
+            GoTo cancellabuffer
         End Try
         Do
             Application.DoEvents()
@@ -155,6 +155,7 @@ nextpolling:
         FileClose()
         'fine
 
+        If NumeroLinee < 0 Then GoTo cancellabuffer
         ProgressBar1.Value = 0
         ProgressBar1.Maximum = NumeroLinee
 
@@ -245,8 +246,9 @@ riprova:
             End Try
 
             ' The reply's last eight hex digits are a two-digit status, the four-digit check code
-            ' and a final byte. So Len-7 is the status and Len-5 the code taken above.
-            If Mid(Risposta, Len(Risposta) - 7, 2) = "80" Then
+            ' and a final byte. So Len-7 is the status and Len-5 the code taken above; a shorter
+            ' reply is polled again.
+            If Len(Risposta) >= 8 AndAlso Mid(Risposta, Len(Risposta) - 7, 2) = "80" Then
                 aggiornaSeparatoreSPI = True
                 Risposta = SendHeader(SlaveAddress, "FF", "0AD003000002", 500, False, 5) 'Leggi il codice di controllo del software
                 Try
@@ -278,7 +280,8 @@ riprova:
         End If
         ProgressBar1.Value = ProgressBar1.Maximum
         Exit Function
-' Both failure paths jump here so the flash access is still closed after a partial write.
+' The failure paths after the monitor was entered jump here, so the flash access is still
+' closed, also after a partial write.
 cancellabuffer:
         Risposta = SendHeader(SlaveAddress, "FF", "0AEA00", 50, False, 1) 'chiusura dell'accesso al flash del separatore (necessario questo pacchetto!)
         ProgressBar1.Value = ProgressBar1.Maximum

@@ -24,8 +24,8 @@ Partial Public Class Form1
         Aspetta(500)
         Dim s_time As UInteger = MyTimer()
         Do
-            ' Polls until the reply is empty, a non-zero 15-byte IMEI arrives, or all-zero replies
-            ' go on for more than 20000 MyTimer units.
+            ' Polls until the reply is empty, a non-zero 15-byte IMEI arrives, or all-zero or
+            ' other-length replies go on for more than 20000 MyTimer units.
             Risposta = SendHeader(SlaveAddress, "FF", "22", 500, False, 5)
             If Risposta = "" Then Exit Do
             If RxData.Length = 15 Then
@@ -48,6 +48,8 @@ Partial Public Class Form1
                     RegistraIMEIsuFile(num_imei)
                     Exit Do
                 End If
+            ElseIf MyTimer() - s_time > 20000 Then
+                Exit Do
             End If
         Loop
 
@@ -170,7 +172,8 @@ Partial Public Class Form1
         '-----------------Verifica introduzione -------------
         Dim i As Integer = 0
         ' The reply to header 08 must equal one of the cardanswer entries. Reaching the last entry
-        ' without a match aborts.
+        ' without a match, or having none, aborts.
+        If ParAcceleratori.Length = 0 Then Return False
         For i = 0 To UBound(ParAcceleratori)
             If ParAcceleratori(i) = RispostaAscii Then Exit For
 

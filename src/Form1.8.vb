@@ -254,13 +254,12 @@ Partial Public Class Form1
 
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
 
-        ' Any error while saving the configuration is swallowed, so closing the form always
-        ' proceeds.
+        ' An error while saving the configuration is shown, and closing the form still proceeds.
         Try
             SaveFileConfig()
 
         Catch ex As Exception
-
+            MsgBox("Configurazione non salvata: " & ex.Message)
         End Try
 
     End Sub

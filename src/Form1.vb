@@ -300,7 +300,7 @@ Partial Public Class Form1
                             NomeCartella = EstraiFile(DirCorrente)
 
                             If DirCorrente.ToLower = Cartella.ToLower Then
-                            ElseIf DirCorrente.ToLower Like "*hopper*" Then
+                            ElseIf NomeCartella.ToLower Like "*hopper*" Then
                                 Try
                                     My.Computer.FileSystem.DeleteDirectory(DirCorrente, FileIO.DeleteDirectoryOption.DeleteAllContents)
                                 Catch ex As Exception
@@ -451,7 +451,7 @@ Partial Public Class Form1
             ' The clock reading less than the start value means midnight has passed since the wait
             ' began.
             If MyTimer() < T_Attuale Then
-                t_out = CShort(86399999 - T_Attuale)
+                t_out = CShort(T_Attuale + t_out - 86400000)
                 T_Attuale = 0
             End If
 

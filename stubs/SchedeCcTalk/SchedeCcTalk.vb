@@ -174,7 +174,7 @@ Module SchedeCcTalk
                         s.LettureImei += 1
                         ' Alla prima lettura l'IMEI non è ancora pronto: 15 byte a zero
                         If s.LettureImei = 1 Then Return New List(Of Byte)(New Byte(14) {})
-                        Return Ascii(s.Seriale.PadRight(15).Substring(0, 15)).ToList
+                        Return Ascii(s.Seriale).ToList
                     Case &HA
                         If Not s.Tipo.StartsWith("separatore") Then Return Nothing
                         If Not s.Password Then

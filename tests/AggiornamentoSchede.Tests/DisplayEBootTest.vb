@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Il display CMT ARM senza eco (stubs/schede-cmt.txt) e il dispositivo rimasto nel bootloader
-''' (stubs/schede-boot.txt).
+''' (stubs/schede-boot.txt), senza scheda in linea.
 ''' </summary>
 Public Class DisplayEBootTest
 
@@ -20,6 +20,19 @@ Public Class DisplayEBootTest
                    Assert.Contains("Fine aggiornamento", f.Status.Text)
                    Assert.False(f.CheckBoxLocalEcho.Checked)
                    f.CheckBoxLocalEcho.Enabled = True
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J7_SchedaCheNonRispondeNonAggiornaIlDispositivoNelBootloader()
+        CreaPacchetto("scheda assente", True)
+        LineaConSchede("schede-boot.txt")
+        Esegui(Sub(f)
+                   f.CheckBoxLocalEcho.Checked = True
+                   Start(f, "scheda assente")
+                   ' Nessuna scheda risponde a FA: il firmware non parte verso nessuno
+                   Assert.DoesNotContain(f.Terminal.Items.Cast(Of String), Function(r) r Like "* > 26")
+                   Assert.DoesNotContain("Fine aggiornamento", f.Status.Text)
                End Sub)
     End Sub
 

@@ -108,9 +108,9 @@ Public Class LineaSerialeTest
 
     <Fact>
     Public Sub J11_SeparatoreAutomaticoEManuale()
-        CreaPacchetto("separator spi 3 vie", False, "Impostazioni.txt", "SlaveAddress=02",
-                      "configurazione delle programmazioni.txt", "SEP-3V-01=sep.hex",
-                      "sep.hex", ":0400000001020304F2" & vbCrLf & ":00000001FF")
+        Dim Automatico As String = CreaPacchetto("separator spi 3 vie", False, "Impostazioni.txt", "SlaveAddress=02",
+                                                 "configurazione delle programmazioni.txt", "SEP-3V-01=sep.hex",
+                                                 "sep.hex", ":0400000001020304F2" & vbCrLf & ":00000001FF")
         CreaPacchetto("separator spi a mano", False, "Impostazioni.txt", "SlaveAddress=0203",
                       "configurazione delle programmazioni.txt", "SEP-3V-01=sep.hex",
                       "sep.hex", ":0400000005060708E2" & vbCrLf & ":00000001FF")
@@ -124,6 +124,9 @@ Public Class LineaSerialeTest
                    Assert.StartsWith("Aggiornamento del separatore avvenuto correttamente", f.Status.Text)
                    Assert.Contains("Individuato separatore a 3vie", f.Status.Text)
                    Assert.Contains("Aggiornamento del separatore completato.", f.Status.Text)
+                   ' Un separatore che non risponde non entra in monitor: l'aggiornamento non riesce
+                   f.SlaveAddress = "07"
+                   Assert.False(f.InserFirmwareSeparatoreSPI(Path.Combine(Automatico, "sep.hex")))
                End Sub)
     End Sub
 
@@ -183,6 +186,16 @@ Public Class LineaSerialeTest
                    Assert.Contains("356938035643809;", File.ReadAllText(Path.Combine(Ricevuti, Nome)))
                    Assert.False(File.Exists(f.NomeFileImeiFTP))
                    Assert.True(File.Exists(Path.ChangeExtension(f.NomeFileImeiFTP, ".txt")))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J17_ImeiDiAltraLunghezzaNonValido()
+        LineaConSchede("schede-gsm.txt")
+        Esegui(Sub(f)
+                   f.LeggiImei.PerformClick()
+                   Assert.StartsWith("Lettura Imei non valida!", f.Status.Text)
+                   Assert.Equal(Color.Red, f.Status.BackColor)
                End Sub)
     End Sub
 

@@ -32,6 +32,43 @@ Public Class PacchettiEFinestraTest
     End Sub
 
     <Fact>
+    Public Sub J2_InstallatoSottoUnaCartellaHopperTieneLeAltreSchede()
+        ' Il programma, copiato in una cartella il cui nome contiene "hopper", accanto a una scheda
+        ' che non è un hopper
+        Avvia()
+        Dim Eseguibile As String = Path.Combine(Radice, "src", "bin", "Debug", "net48")
+        Dim Installazione As String = Path.Combine(CartellaTest, "hopper installazione")
+        If Directory.Exists(Installazione) Then Directory.Delete(Installazione, True)
+        Directory.CreateDirectory(Path.Combine(Installazione, "scheda altra"))
+        File.WriteAllLines(Path.Combine(Installazione, "scheda altra", "altra.u19"), Firmware(1))
+        For Each Nome As String In Directory.GetFiles(Eseguibile).Where(Function(n) n Like "*.exe" Or n Like "*.dll" Or n Like "*.config")
+            File.Copy(Nome, Path.Combine(Installazione, Path.GetFileName(Nome)))
+        Next
+        CartellaDaScegliere = CreaPacchetto("hopper nuovo", True, "configurazione delle programmazioni.txt", "HOPPER-03=hopper_nuovo.u19")
+        RisposteMessaggi.Enqueue("Yes")
+        Esegui(Sub(f)
+                   f.ProduciAggiornamenti.PerformClick()
+                   f.Visible = False
+               End Sub)
+        Dim Finestra As String = """" & Path.Combine(Radice, "tests", "finestra.py") & """ "
+        Dim Programma As Process = Process.Start(New ProcessStartInfo("mono", "AggiornamentoSchede.exe") With {.WorkingDirectory = Installazione, .UseShellExecute = False})
+        Try
+            ' "Sì" alla domanda iniziale, il pacchetto dalla scrivania, "No" ad altri pacchetti
+            Comando("/usr/bin/python3", Finestra & "si")
+            Comando("/usr/bin/python3", Finestra & "scrivi Selezionare ""hopper nuovo.Alb""")
+            Comando("/usr/bin/python3", Finestra & "no")
+            Comando("/usr/bin/python3", Finestra & "chiudi ""Aggiornamento schede""")
+            Assert.True(Programma.WaitForExit(20000))
+            Assert.True(File.Exists(Path.Combine(Installazione, "hopper nuovo", "hopper_nuovo.u19")))
+            Assert.True(File.Exists(Path.Combine(Installazione, "scheda altra", "altra.u19")))
+        Finally
+            If Not Programma.HasExited Then Programma.Kill()
+            Esegui(Sub(f) f.Visible = True)
+            Directory.Delete(Installazione, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J6_SceltaArticoloAttivaLaScansioneAutomatica()
         CreaPacchetto("hopper con elenco", True, "configurazione delle programmazioni.txt", "HOPPER-03=x.u19")
         CreaPacchetto("hopper senza elenco", True)
