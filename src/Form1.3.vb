@@ -221,8 +221,9 @@ repeat_out:
 
                 If K = 1 Then Accendi = 10 Else Accendi = 1
                 ' The timeout is 10 s for the first line and 1 s for the others, counted from the
-                ' write. It fires only if nothing is waiting in the buffer.
-                If FrecAct - Counter >= Accendi Then
+                ' write (modulo a day, across midnight). It fires only if nothing is waiting in the
+                ' buffer.
+                If (FrecAct - Counter + 86400) Mod 86400 >= Accendi Then
                     If Me.SerialPort1.BytesToRead = 0 Then
                         Me.TimedOut = True
                         Exit Do
