@@ -339,14 +339,14 @@ uscita:
                     End While
                 ElseIf SerialPort1.BytesToRead = 0 And RxByte.Length > Comando.Length Then
                     TempoFine = MyTimer()
-                    If Not (CLng(TempoFine) - TempoUltimoByte + 86400000) Mod 86400000 < 50 Then
+                    If Not TempoTrascorso(TempoUltimoByte, TempoFine) < 50 Then
                         RispostaChr = Mid(RispostaChr, 2)
                         CheckCard = RispostaChr
                         Exit Do
                     End If
                 End If
                 TempoAttuale = MyTimer()
-                If Not (CLng(TempoAttuale) - TempoInizio + 86400000) Mod 86400000 < 100 Then
+                If Not TempoTrascorso(TempoInizio, TempoAttuale) < 100 Then
                     TimedOut = True
                     Exit While
                 End If
@@ -568,9 +568,8 @@ uscita:
                     End Try
                 End If
                 ' The timeout counts from the start of transmission, not from the last byte, so a
-                ' whole reply must arrive within MyRxTimeOut. The time is taken modulo a day, so it
-                ' stays right across midnight.
-                If (MyTimer() - TxStart + 86400000) Mod 86400000 > MyRxTimeOut Then
+                ' whole reply must arrive within MyRxTimeOut, also across midnight.
+                If TempoTrascorso(TxStart, MyTimer()) > MyRxTimeOut Then
                     TimedOut = True
                     NonRisponde = True
                     Exit While

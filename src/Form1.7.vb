@@ -38,7 +38,7 @@ Partial Public Class Form1
                 Loop While i <= 14
                 ' An all-zero 15-byte reply means the IMEI is not ready yet, so polling continues.
                 If imeiVuoto Then
-                    If (CLng(MyTimer()) - s_time + 86400000) Mod 86400000 > 20000 Then
+                    If TempoTrascorso(s_time, MyTimer()) > 20000 Then
                         Exit Do
                     End If
                 Else
@@ -48,7 +48,7 @@ Partial Public Class Form1
                     RegistraIMEIsuFile(num_imei)
                     Exit Do
                 End If
-            ElseIf (CLng(MyTimer()) - s_time + 86400000) Mod 86400000 > 20000 Then
+            ElseIf TempoTrascorso(s_time, MyTimer()) > 20000 Then
                 Exit Do
             End If
         Loop

@@ -436,6 +436,13 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
+    ''' Millisecondi da Inizio a Fine, due letture di MyTimer, anche a cavallo della mezzanotte.
+    ''' </summary>
+    Function TempoTrascorso(ByVal Inizio As Long, ByVal Fine As Long) As Long
+        TempoTrascorso = (Fine - Inizio + 86400000) Mod 86400000
+    End Function
+
+    ''' <summary>
     ''' Waits for t_out milliseconds while pumping messages, so form and timer events can run in the
     ''' middle of the wait.
     ''' </summary>

@@ -12,11 +12,6 @@ from Xlib.ext import xtest
 
 d = display.Display()
 
-def finestre(w):
-    yield w
-    for f in w.query_tree().children:
-        yield from finestre(f)
-
 def tasto(c):
     # Un tasto come dalla tastiera, con il maiuscolo dove serve
     codice = d.keysym_to_keycode(XK.string_to_keysym({' ': 'space', '.': 'period', '\n': 'Return'}.get(c, c)))
