@@ -1,7 +1,7 @@
 Public Class AvvioTest
 
     <Fact>
-    Public Sub J1_AvvioApreLaFinestraEFiniscePrimaDellaDomanda()
+    Public Sub AvvioApreLaFinestraEFiniscePrimaDellaDomanda()
         Avvia()
         Assert.Contains("Hai scaricato degli aggiornamenti da acquisire?", MessaggiVisti)
         Esegui(Sub(f)

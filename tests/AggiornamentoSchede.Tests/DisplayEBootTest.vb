@@ -5,7 +5,7 @@
 Public Class DisplayEBootTest
 
     <Fact>
-    Public Sub J13_AggiornaIlDisplayCmtArm()
+    Public Sub AggiornaIlDisplayCmtArm()
         Dim Cartella As String = CreaPacchetto("CMT display", True, "Impostazioni.txt",
                                                "filtro_check_code=CMT-ARM_H7" & vbCrLf & "file_logo=logo.bmp" & vbCrLf & "path_immagini=immagini",
                                                "logo.bmp", New String("L"c, 200))
@@ -24,7 +24,7 @@ Public Class DisplayEBootTest
     End Sub
 
     <Fact>
-    Public Sub J7_SchedaCheNonRispondeNonAggiornaIlDispositivoNelBootloader()
+    Public Sub SchedaCheNonRispondeNonAggiornaIlDispositivoNelBootloader()
         CreaPacchetto("scheda assente", True)
         LineaConSchede("schede-boot.txt")
         Esegui(Sub(f)
@@ -37,7 +37,7 @@ Public Class DisplayEBootTest
     End Sub
 
     <Fact>
-    Public Sub J16_RecuperaIlDispositivoNelBootloader()
+    Public Sub RecuperaIlDispositivoNelBootloader()
         CreaPacchetto("hopper recupero", False, "Impostazioni.txt", "SlaveAddress=0304",
                       "configurazione delle programmazioni.txt", "HPBOOT-01=boot.u19" & vbCrLf & "HOPPER-03=boot.u19",
                       "boot.u19", String.Join(vbCrLf, Firmware(2)))

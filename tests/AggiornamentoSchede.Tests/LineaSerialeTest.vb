@@ -15,7 +15,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J4_ApriPortaSeriale()
+    Public Sub ApriPortaSeriale()
         Esegui(Sub(f)
                    f.ComboBoxCom.SelectedItem = "COM1"
                    f.ConfermaSeriale1.PerformClick()
@@ -29,7 +29,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J5_CercaDaSolaLInterfacciaCcTalk()
+    Public Sub CercaDaSolaLInterfacciaCcTalk()
         CreaPacchetto("altro hex", False, "x.hex", ":00000001FF")
         RisposteMessaggi.Enqueue("Yes")
         Esegui(Sub(f)
@@ -41,7 +41,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J7_AggiornaLaSchedaInLineaEScriveLaEeprom()
+    Public Sub AggiornaLaSchedaInLineaEScriveLaEeprom()
         CreaPacchetto("scheda linea", True, "1.xbm", String.Format(XBM, "12"), "2.xbm", String.Format(XBM, "34"))
         Esegui(Sub(f)
                    Start(f, "scheda linea")
@@ -61,7 +61,7 @@ Public Class LineaSerialeTest
     <InlineData("hopper_PULSE_1", "SlaveAddress=31", "Fine aggiornamento")>
     <InlineData("LIBRA_ bilancia", "SlaveAddress=30", "fw: LIBRA 3.1")>
     <InlineData("modulo gsm", "SlaveAddress=50|ip=127.0.0.1|url=collaudo.locale|porta=5000|minutitx=0010", "Fine aggiornamento")>
-    Public Sub J8_AggiornaUnoSlaveAlSuoIndirizzo(ByVal Articolo As String, ByVal Impostazioni As String, ByVal Atteso As String)
+    Public Sub AggiornaUnoSlaveAlSuoIndirizzo(ByVal Articolo As String, ByVal Impostazioni As String, ByVal Atteso As String)
         CreaPacchetto(Articolo, True, "Impostazioni.txt", Impostazioni.Replace("|", vbCrLf))
         Dim Indirizzo As String = Mid(Impostazioni, 14, 2)
         Esegui(Sub(f)
@@ -78,7 +78,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J9_SceltaDiUnIndirizzoTraPiu()
+    Public Sub SceltaDiUnIndirizzoTraPiu()
         CreaPacchetto("due hopper", True, "Impostazioni.txt", "SlaveAddress=0304")
         IndirizzoDaScegliere = "04"
         Esegui(Sub(f)
@@ -91,7 +91,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J10_ScansioneAutomaticaDegliSlave()
+    Public Sub ScansioneAutomaticaDegliSlave()
         Dim Cartella As String = CreaPacchetto("hopper monomoneta", False, "Impostazioni.txt", "SlaveAddress=0305",
                                                "configurazione delle programmazioni.txt", "HOPPER-03=f03.u19" & vbCrLf & "HOPPER-04=f04.u19")
         File.WriteAllLines(Path.Combine(Cartella, "f03.u19"), Firmware(3))
@@ -107,7 +107,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J11_SeparatoreAutomaticoEManuale()
+    Public Sub SeparatoreAutomaticoEManuale()
         Dim Automatico As String = CreaPacchetto("separator spi 3 vie", False, "Impostazioni.txt", "SlaveAddress=02",
                                                  "configurazione delle programmazioni.txt", "SEP-3V-01=sep.hex",
                                                  "sep.hex", ":0400000001020304F2" & vbCrLf & ":00000001FF")
@@ -131,7 +131,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J12_AggiornaITrascinatori()
+    Public Sub AggiornaITrascinatori()
         CreaPacchetto("trascinatori motor", True, "Impostazioni.txt",
                       "SlaveAddress=10;11;12" & vbCrLf & "fw_desiderato=u1.2 A3.4.6" & vbCrLf & "__timeout_erogazione=05" & vbCrLf &
                       "__ritardo_frenata=012C" & vbCrLf & "filtro_product_code=AD-MTV-1")
@@ -149,7 +149,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J14_RifiutaLaCorrezioneSpeedyColFileScaduto()
+    Public Sub RifiutaLaCorrezioneSpeedyColFileScaduto()
         CreaPacchetto("correzione speedy", False, "parametri.ini",
                       "1000000000" & vbCrLf & "cardanswer=AH34MC_02" & vbCrLf & "03FC=firma" & vbCrLf & "P=0021:7")
         Esegui(Sub(f)
@@ -164,7 +164,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J15_ImpostaIlBaudRateConComandiAT()
+    Public Sub ImpostaIlBaudRateConComandiAT()
         CreaPacchetto("modem baud", False, "ipr.at", "AT+IPR=38400" & vbCrLf & vbCrLf & "AT&W" & vbCrLf)
         Esegui(Sub(f)
                    Start(f, "modem baud")
@@ -174,7 +174,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J17_J18_LeggeLImeiELoTrasmetteViaFtp()
+    Public Sub LeggeLImeiELoTrasmetteViaFtp()
         Dim Ricevuti As String = Path.Combine(CartellaTest, "ftp-ricevuti")
         Esegui(Sub(f)
                    f.LeggiImei.PerformClick()
@@ -190,7 +190,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J17_ImeiDiAltraLunghezzaNonValido()
+    Public Sub ImeiDiAltraLunghezzaNonValido()
         LineaConSchede("schede-gsm.txt")
         Esegui(Sub(f)
                    f.LeggiImei.PerformClick()
@@ -200,7 +200,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J18_SenzaDatiDiAccessoNonTrasmette()
+    Public Sub SenzaDatiDiAccessoNonTrasmette()
         Esegui(Sub(f)
                    Dim Utente = Campo(f, "UsernameFTP")
                    Dim Prima As Object = Utente.GetValue(f)
@@ -213,7 +213,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J19_CollaudoHopperMostraLUltimoScambio()
+    Public Sub CollaudoHopperMostraLUltimoScambio()
         Esegui(Sub(f)
                    f.CollaudoHopper.PerformClick()
                    Dim Collaudo = Application.OpenForms.OfType(Of Global.AggiornamentoSchede.FormCollaudoHopper).Single
@@ -227,7 +227,7 @@ Public Class LineaSerialeTest
     <Theory>
     <InlineData("03", KnownColor.Green)>
     <InlineData("07", KnownColor.Red)>
-    Public Sub J21_DebugDiceSeLoSlaveHaRisposto(ByVal Indirizzo As String, ByVal Colore As KnownColor)
+    Public Sub DebugDiceSeLoSlaveHaRisposto(ByVal Indirizzo As String, ByVal Colore As KnownColor)
         Esegui(Sub(f)
                    f.SlaveAddress = Indirizzo
                    f.ButtonDebug.Visible = True
@@ -265,7 +265,7 @@ Public Class LineaSerialeTest
     End Sub
 
     <Fact>
-    Public Sub J7_SRecordErratoRipetutoFinoAlRifiuto()
+    Public Sub SRecordErratoRipetutoFinoAlRifiuto()
         Dim Cartella As String = CreaPacchetto("firmware errato", False)
         File.WriteAllLines(Path.Combine(Cartella, "errato.u19"), {SRecord(0, {1, 2, 3}), "S1050010010203E0"})
         Esegui(Sub(f)

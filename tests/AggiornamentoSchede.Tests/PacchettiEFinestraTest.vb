@@ -5,7 +5,7 @@
 Public Class PacchettiEFinestraTest
 
     <Fact>
-    Public Sub J3_J2_ProduceEPoiAcquisisceUnPacchetto()
+    Public Sub ProduceEPoiAcquisisceUnPacchetto()
         Dim Origine As String = CreaPacchetto("hopper da spedire", True, "configurazione delle programmazioni.txt", "HOPPER-03=hopper_da_spedire.u19")
         Dim Vecchio As String = CreaPacchetto("hopper vecchio", True)
         Dim Desktop As String = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
@@ -32,7 +32,7 @@ Public Class PacchettiEFinestraTest
     End Sub
 
     <Fact>
-    Public Sub J2_InstallatoSottoUnaCartellaHopperTieneLeAltreSchede()
+    Public Sub InstallatoSottoUnaCartellaHopperTieneLeAltreSchede()
         ' Il programma, copiato in una cartella il cui nome contiene "hopper", accanto a una scheda
         ' che non è un hopper
         Avvia()
@@ -69,7 +69,7 @@ Public Class PacchettiEFinestraTest
     End Sub
 
     <Fact>
-    Public Sub J6_SceltaArticoloAttivaLaScansioneAutomatica()
+    Public Sub SceltaArticoloAttivaLaScansioneAutomatica()
         CreaPacchetto("hopper con elenco", True, "configurazione delle programmazioni.txt", "HOPPER-03=x.u19")
         CreaPacchetto("hopper senza elenco", True)
         Esegui(Sub(f)
@@ -84,7 +84,7 @@ Public Class PacchettiEFinestraTest
     End Sub
 
     <Fact>
-    Public Sub J20_TerminaleEdEcoLocale()
+    Public Sub TerminaleEdEcoLocale()
         Esegui(Sub(f)
                    f.Counter = 4
                    f.ScriviNelTerminal(0, " > 00")
@@ -105,7 +105,7 @@ Public Class PacchettiEFinestraTest
     End Sub
 
     <Fact>
-    Public Sub J18_J22_AvvioEChiusuraTrasmettonoGliImei_LaChiusuraSalvaLaConfigurazione()
+    Public Sub AvvioEChiusuraTrasmettonoGliImei_LaChiusuraSalvaLaConfigurazione()
         Avvia()
         Dim Eseguibile As String = Path.Combine(Radice, "src", "bin", "Debug", "net48")
         Dim Configurazione As String = Path.Combine(Eseguibile, "Configurazione.txt")
