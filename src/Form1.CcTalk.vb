@@ -161,14 +161,10 @@ Partial Public Class Form1
 
     Private Function ForzaUpgrade() As Boolean
         Dim Risposta As Boolean
-        Dim mycolore As System.Drawing.Color
-        Dim myStat As String
         ForzaUpgrade = False
 
         If SerialPort1.IsOpen = False Then
-            mycolore = Drawing.Color.Red
-            myStat = "Devi prima aprire una porta seriale"
-            Status_Bar(mycolore, myStat)
+            Status_Bar(Color.Red, "Devi prima aprire una porta seriale")
             Exit Function
         End If
         ProgressBar1.Maximum = 100
@@ -207,27 +203,20 @@ Partial Public Class Form1
             End If
             If Risposta And pacchettoCMT.aggiornamentoImmagini Then
                 TitoloScheda.Text = ""
-                Dim sk = pacchettoCMT.path_immagini
                 Risposta = ScriviImmaginiH7(pacchettoCMT.path_immagini, -1, False)
             End If
             ' The restart is sent only after every requested step succeeded.
             If Risposta Then
                 Log.Msg("Restart!", True)
                 Tx_Monitor_X()
-                mycolore = Drawing.Color.Green
-                myStat = "Restart..."
-                Status_Bar(mycolore, myStat)
+                Status_Bar(Color.Green, "Restart...")
 
                 Aspetta(1000)
             End If
             If Risposta Then
-                mycolore = Drawing.Color.Green
-                myStat = "Procedure completed: Ok!"
-                Status_Bar(mycolore, myStat)
+                Status_Bar(Color.Green, "Procedure completed: Ok!")
             Else
-                mycolore = Drawing.Color.Red
-                myStat = "Error!"
-                Status_Bar(mycolore, myStat)
+                Status_Bar(Color.Red, "Error!")
             End If
         Else
             Risposta = InserFirmware(True)
@@ -268,8 +257,6 @@ uscita:
         Dim TempoFine As UInteger = 0
         Dim TempoUltimoByte As UInteger = 0
         Dim Comando() As Byte
-        Dim mycolore As System.Drawing.Color
-        Dim myStat As String
         CheckCard = ""
         PrimaEraInMonitor = False
         If SlaveAddress = "" Then
@@ -299,9 +286,7 @@ uscita:
                 Exit Function
             End Try
         End If
-        mycolore = Drawing.Color.Yellow
-        myStat = "Wait, please..."
-        Status_Bar(mycolore, myStat)
+        Status_Bar(Color.Yellow, "Wait, please...")
         ReDim Comando(0)
         Comando(0) = 86
         Tentativo = 0
@@ -443,7 +428,6 @@ uscita:
             MyCommand = Dest & HexConv(Data.Length / 2, 2, False) & "01" & Header & Data
             MyCommand = AddChkSumSTR(MyCommand)
 
-            OutDataByte = System.Text.Encoding.Unicode.GetBytes(MyCommand)
             MyLenghtToSend = MyCommand.Length
             'Tramsformo la stringa presente in MyCommand in un array di byte: ossia 2 sole La gestione della seriale richiede un array di dati da trasmettere
             ReDim OutDataByte(0)

@@ -300,7 +300,6 @@ cancellabuffer:
                         "00" & "00" & "00" & "00" & "00" & "00" & "00" & "00" & "00" & "00" &
                         "00" & "00" & "00" & "00" & "00" & "00" & "00" & "00" & "00" & "00" &
                         "00" & "00" & "00" & "00" & "00" & "00" & "00" & "00"
-            ByteToSend = System.Text.Encoding.Unicode.GetBytes(MyCommand)
             CommandLen = MyCommand.Length
             ReDim ByteToSend(0)
             Cmdlet = 0
@@ -321,7 +320,6 @@ cancellabuffer:
         ' Ten bytes that must come back on the receive line. On a ccTalk interface the bytes
         ' written are seen again on input.
         MyCommand = "55" & "AA" & "55" & "AA" & "55" & "AA" & "55" & "AA" & "55" & "AA"
-        ByteToSend = System.Text.Encoding.Unicode.GetBytes(MyCommand)
         CommandLen = MyCommand.Length
         ReDim ByteToSend(0)
         Cmdlet = 0
