@@ -18,26 +18,21 @@ Partial Public Class Form1
     Friend WithEvents CheckAggVeloce As System.Windows.Forms.CheckBox
 
     Public Function InserFirmware(flagSendX As Boolean) As Boolean
-        Dim Accendi As Integer = 2
-        Dim LocalEcho As String = ""
-        Dim ErrInt As String = ""
-        Dim sNewFwFile As String
-        Dim aggiornamentoRiuscito As Boolean
-        Dim b As Boolean
-        Dim z As String
-        Dim r As String
+        Dim SecondiTimeout As Integer = 2
+        Dim RicevutoHex As String = ""
+        Dim RigaHex As String = ""
+        Dim CodiceRisposta As String
         Dim d As Integer
         Dim K As Integer
-        Dim thisWriteEthernet As Integer
-        ' This local Counter holds Timer seconds for timeouts, while Me.Counter is the separate
-        ' trace counter.
-        Dim Counter As Double
-        Dim FrecAct As Double
+        Dim Tentativi As Integer
+        ' Secondi di DateAndTime.Timer all'invio, per i timeout
+        Dim InizioTx As Double
+        Dim TempoAttuale As Double
         Dim myByts As Byte()
-        Dim a As String()
+        Dim Righe As String()
         Dim FileLength As Integer
         Dim i As Integer
-        Dim ErrOut As String
+        Dim ByteHex As String
         Dim Lung As Short
 
         InserFirmware = False
@@ -45,18 +40,16 @@ Partial Public Class Form1
 
         If Me.SerialPort1.IsOpen = False Then Exit Function
 
-        b = True
-
-        ReDim a(0)
-        Dim c(0) As Byte
-        c(0) = 88
+        ReDim Righe(0)
+        Dim ComandoX(0) As Byte
+        ComandoX(0) = 88
 
         ' Only files ending in .u19, in any case, are accepted. Otherwise the selection is
-        ' cleared, the byte in c is sent and the function returns False.
+        ' cleared, the byte in ComandoX is sent and the function returns False.
         If Not LCase(Me.UpgradeDaInserire) Like "*.u19" Then
             Status_Bar(System.Drawing.Color.Yellow, "Nessun firmware selezionato !")
             Me.UpgradeDaInserire = ""
-            Me.SerialPort1.Write(c, 0, c.Length)
+            Me.SerialPort1.Write(ComandoX, 0, ComandoX.Length)
             Exit Function
         End If
 
@@ -64,14 +57,13 @@ Partial Public Class Form1
         Dim lines() As String = IO.File.ReadAllLines(Me.UpgradeDaInserire)
         FileLength = lines.Length
 
-        ' The array a is 1-based: a(K) holds lines(K - 1) and a(0) stays unused. For an empty file
-        ' the loop is skipped and the function returns False.
-        ReDim a(FileLength)
+        ' The array Righe is 1-based: Righe(K) holds lines(K - 1) and Righe(0) stays unused. For
+        ' an empty file the loop is skipped and the function returns False.
+        ReDim Righe(FileLength)
         i = UBound(lines) : Dim yy As Integer
         For yy = 0 To i
-            a(yy + 1) = lines(yy)
+            Righe(yy + 1) = lines(yy)
         Next
-        sNewFwFile = Me.UpgradeDaInserire
         Me.UpgradeDaInserire = ""
 
 
@@ -84,7 +76,7 @@ Partial Public Class Form1
             Lung = -1
             ' This starts RxByte as an empty array, so the first byte read lands at index 0.
             ReDim Preserve RxByte(Lung)
-            Counter = DateAndTime.Timer
+            InizioTx = DateAndTime.Timer
             Me.SerialPort1.Write(myByts, 0, myByts.Length)
             Me.Counter = Me.Counter + 1
             ScriviNelTerminal(0, " > " & HexConv(myByts(0), 2, False))
@@ -96,25 +88,25 @@ Partial Public Class Form1
                     Lung = Lung + 1
                     ReDim Preserve RxByte(Lung)
                     RxByte(Lung) = Me.SerialPort1.ReadByte
-                    ErrOut = HexConv(RxByte(Lung), 2, False)
+                    ByteHex = HexConv(RxByte(Lung), 2, False)
                     If Me.SerialPort1.BytesToRead = 0 Then
                         ' A final reply byte of 30 to the fast-mode byte switches the port to
                         ' 38400 baud for the rest of the transfer.
                         If HexConv(RxByte(Lung), 2, False) = "30" Then Me.SerialPort1.BaudRate = 38400
                         Exit Do
                     Else
-                        If DateAndTime.Timer - Counter >= 0.5 And Me.SerialPort1.BytesToRead = 0 Then
+                        If DateAndTime.Timer - InizioTx >= 0.5 And Me.SerialPort1.BytesToRead = 0 Then
                             Exit Do
                         End If
                     End If
                 Loop
 
 
-                LocalEcho = ""
-                For d = 0 To RxByte.Length - 1 : LocalEcho = LocalEcho & HexConv(RxByte(d), 2, False) : Next
+                RicevutoHex = ""
+                For d = 0 To RxByte.Length - 1 : RicevutoHex = RicevutoHex & HexConv(RxByte(d), 2, False) : Next
 
                 Me.Counter = Me.Counter + 1
-                ScriviNelTerminal(0, " < " & LocalEcho)
+                ScriviNelTerminal(0, " < " & RicevutoHex)
             End If
         End If
 
@@ -123,7 +115,7 @@ Partial Public Class Form1
 
         Aspetta(100)
 
-        thisWriteEthernet = 0
+        Tentativi = 0
         ProgressBar1.Value = 0
         ProgressBar1.Maximum = FileLength
         If Me.SlaveAddress <> "" Then
@@ -147,11 +139,11 @@ repeat_out:
             ' pairs from position 3. For example "AB0A1F" becomes 65, 66, &H0A, &H1F. An unpaired
             ' last character is not sent, and every line must hold at least two characters.
             ReDim myByts(1)
-            myByts(0) = Asc(Mid(a(K), 1, 1))
-            myByts(1) = Asc(Mid(a(K), 2, 1))
-            For d = 3 To Len(a(K)) - 1 Step 2
+            myByts(0) = Asc(Mid(Righe(K), 1, 1))
+            myByts(1) = Asc(Mid(Righe(K), 2, 1))
+            For d = 3 To Len(Righe(K)) - 1 Step 2
                 ReDim Preserve myByts(UBound(myByts) + 1)
-                myByts(UBound(myByts)) = Val("&h" & Mid(a(K), d, 2))
+                myByts(UBound(myByts)) = Val("&h" & Mid(Righe(K), d, 2))
             Next
 
             ' Both buffers are cleared before each line, so only bytes from this send are read as
@@ -161,23 +153,23 @@ repeat_out:
             Me.Buffer = ""
             Me.TimedOut = False
             Lung = -1
-            ErrOut = ""
+            ByteHex = ""
 
             Try
-                ErrInt = ""
-                For d = 0 To myByts.Length - 1 : ErrInt = ErrInt & HexConv(myByts(d), 2, False) : Next
+                RigaHex = ""
+                For d = 0 To myByts.Length - 1 : RigaHex = RigaHex & HexConv(myByts(d), 2, False) : Next
                 Me.Counter = Me.Counter + 1
 
                 If tipo_di_dispositivo_da_aggiornare = TIPI_DI_DISPOSITIVI_GESTITI.CMT_ARM1 Then
-                ElseIf thisWriteEthernet > 0 Then
+                ElseIf Tentativi > 0 Then
                     Aspetta(50)
                     ' Resends are slowed by 50 ms and traced with their retry number.
-                    ScriviNelTerminal(0, " > " & ErrInt & String.Format("  [{0}]", thisWriteEthernet))
+                    ScriviNelTerminal(0, " > " & RigaHex & String.Format("  [{0}]", Tentativi))
                 Else
-                    ScriviNelTerminal(0, " > " & ErrInt)
+                    ScriviNelTerminal(0, " > " & RigaHex)
                 End If
 
-                Counter = DateAndTime.Timer
+                InizioTx = DateAndTime.Timer
                 Me.SerialPort1.Write(myByts, 0, myByts.Length)
 
             Catch ex As Exception
@@ -197,8 +189,8 @@ repeat_out:
                             Lung = Lung + 1
                             ReDim Preserve RxByte(Lung)
                             RxByte(Lung) = Me.SerialPort1.ReadByte
-                            ErrOut = HexConv(RxByte(Lung), 2, False)
-                            Me.Buffer = Me.Buffer + ErrOut
+                            ByteHex = HexConv(RxByte(Lung), 2, False)
+                            Me.Buffer = Me.Buffer + ByteHex
                             If Me.SerialPort1.BytesToRead = 0 Then Exit Do
                         Loop
                         ' With local echo on, the port returns the sent bytes first, so waiting
@@ -217,13 +209,13 @@ repeat_out:
                 End If
 
                 Application.DoEvents()
-                FrecAct = DateAndTime.Timer
+                TempoAttuale = DateAndTime.Timer
 
-                If K = 1 Then Accendi = 10 Else Accendi = 1
+                If K = 1 Then SecondiTimeout = 10 Else SecondiTimeout = 1
                 ' The timeout is 10 s for the first line and 1 s for the others, counted from the
                 ' write (modulo a day, across midnight). It fires only if nothing is waiting in the
                 ' buffer.
-                If (FrecAct - Counter + 86400) Mod 86400 >= Accendi Then
+                If (TempoAttuale - InizioTx + 86400) Mod 86400 >= SecondiTimeout Then
                     If Me.SerialPort1.BytesToRead = 0 Then
                         Me.TimedOut = True
                         Exit Do
@@ -231,101 +223,97 @@ repeat_out:
                 End If
             Loop
 
-            r = ""
+            CodiceRisposta = ""
 
             Application.DoEvents()
             If Lung < 0 Then
-                r = ""
-                LocalEcho = ""
+                CodiceRisposta = ""
+                RicevutoHex = ""
             Else
                 ' The reply code is the last byte received. When echo is expected and no more
                 ' bytes came than were sent, the reply counts as empty and the line is retried.
                 If Me.flag_ho_ricevuto_eco_tx_almeno_una_volta Or Me.CheckBoxLocalEcho.Checked Then
                     If RxByte.Length > myByts.Length Then
-                        r = HexConv(RxByte(UBound(RxByte)), 2, False)
+                        CodiceRisposta = HexConv(RxByte(UBound(RxByte)), 2, False)
                     Else
-                        r = ""
+                        CodiceRisposta = ""
                     End If
                 Else
                     If RxByte.Length > 0 Then
-                        r = HexConv(RxByte(UBound(RxByte)), 2, False)
+                        CodiceRisposta = HexConv(RxByte(UBound(RxByte)), 2, False)
                     Else
-                        r = ""
+                        CodiceRisposta = ""
                     End If
                 End If
-                LocalEcho = ""
-                For d = 0 To RxByte.Length - 1 : LocalEcho = LocalEcho & HexConv(RxByte(d), 2, False) : Next
+                RicevutoHex = ""
+                For d = 0 To RxByte.Length - 1 : RicevutoHex = RicevutoHex & HexConv(RxByte(d), 2, False) : Next
             End If
             Me.Counter = Me.Counter + 1
             If tipo_di_dispositivo_da_aggiornare = TIPI_DI_DISPOSITIVI_GESTITI.CMT_ARM1 Then
             Else
-                ScriviNelTerminal(0, " < " & LocalEcho)
+                ScriviNelTerminal(0, " < " & RicevutoHex)
             End If
 
-            Select Case r
+            Select Case CodiceRisposta
                 Case "30"
                     AggiornamentoAvvenuto = True
                     Try ' attenzione, qui se non si è aperta la form di livello superiore, da errore
                         ProgressBar1.Value = ProgressBar1.Value + 1
                     Catch ex As Exception
                     End Try
-                    r = ""
-                    thisWriteEthernet = 0
+                    CodiceRisposta = ""
+                    Tentativi = 0
 
                 ' The device rejected this firmware, so the update stops with no retry.
                 Case "31"
                     Status_Bar(System.Drawing.Color.Magenta, "Articolo non adatto a questo upgrade.")
-                    z = ""
                     ProgressBar1.Value = 0
-                    b = False
                     Exit For
 
                 Case "32"
-                    thisWriteEthernet = thisWriteEthernet + 1
-                    Debug.Print(r)
+                    Tentativi = Tentativi + 1
+                    Debug.Print(CodiceRisposta)
 
                 Case "33"
-                    thisWriteEthernet = thisWriteEthernet + 1
-                    Debug.Print(r)
+                    Tentativi = Tentativi + 1
+                    Debug.Print(CodiceRisposta)
 
                 Case "34"
-                    thisWriteEthernet = thisWriteEthernet + 1
-                    Debug.Print(r)
+                    Tentativi = Tentativi + 1
+                    Debug.Print(CodiceRisposta)
 
                 Case "35"
                     ' On the last line a 35 leaves the retry count unchanged, so after a clean
                     ' send it passes as accepted.
                     If K <> FileLength Then
-                        thisWriteEthernet = thisWriteEthernet + 1
-                        Debug.Print(r)
+                        Tentativi = Tentativi + 1
+                        Debug.Print(CodiceRisposta)
                     End If
 
                 Case "36"
-                    thisWriteEthernet = thisWriteEthernet + 1
-                    Debug.Print(r)
+                    Tentativi = Tentativi + 1
+                    Debug.Print(CodiceRisposta)
 
                 ' When no reply arrives, an extra 30 ms pause comes before the resend.
                 Case ""
-                    Debug.Print(r)
-                    thisWriteEthernet = thisWriteEthernet + 1
+                    Debug.Print(CodiceRisposta)
+                    Tentativi = Tentativi + 1
                     Aspetta(30)
 
                 Case Else
-                    Debug.Print(r)
-                    thisWriteEthernet = thisWriteEthernet + 1
+                    Debug.Print(CodiceRisposta)
+                    Tentativi = Tentativi + 1
 
             End Select
             ' A count of 0 moves to the next line. A count from 1 to 9 jumps back to repeat_out
             ' and resends the same line without advancing K. The tenth failure in a row aborts, so
             ' each line is sent at most ten times.
-            If thisWriteEthernet = 0 Then
+            If Tentativi = 0 Then
                 If flag_ho_scritto_aggiornamento_in_corso = 0 Then flag_ho_scritto_aggiornamento_in_corso = 1
-            ElseIf thisWriteEthernet > 0 And thisWriteEthernet < 10 Then
-                Status_Bar(System.Drawing.Color.Yellow, String.Format("Attendere... {0}", thisWriteEthernet))
+            ElseIf Tentativi > 0 And Tentativi < 10 Then
+                Status_Bar(System.Drawing.Color.Yellow, String.Format("Attendere... {0}", Tentativi))
                 GoTo repeat_out
             Else
-                b = False
-                aggiornamentoRiuscito = False
                 ProgressBar1.Value = ProgressBar1.Maximum
                 Status_Bar(System.Drawing.Color.Red, "Impossibile aggiornare l'articolo selezionato")
                 Exit For
@@ -352,7 +340,7 @@ repeat_out:
             Try
                 Me.Buffer = ""
                 ReDim RxByte(-1)
-                Me.SerialPort1.Write(c, 0, c.Length)
+                Me.SerialPort1.Write(ComandoX, 0, ComandoX.Length)
                 Aspetta(10)
             Catch ex As Exception
             End Try
