@@ -19,12 +19,11 @@ Partial Public Class Form1
             Status_Bar(Color.Red, "Devi aprire una porta seriale")
             Exit Function
         End If
-        Dim added As Integer = 0
+        Dim Indice As Integer = 0
         Dim versionebasso As String = ""
         Dim versionemedio As String = ""
         Dim versionealto As String = ""
         Dim checkcode As String = ""
-        Dim upgradingSeparator As Boolean = False
 
         Risposta = SendHeader(SlaveAddress, "FF", "08", 500, False, 5)
         TipoScheda = RispostaAscii
@@ -35,7 +34,7 @@ Partial Public Class Form1
         End If
 
         AspettaFineSpalettamento() 'verifica che sia vuoto
-        Dim Counter As Byte = 0
+        Dim NumeroNack As Byte = 0
         TxFactoryPwd(New Byte() {&H0, &H0, &H0, &H0, &H0, &H0}, True) 'password del costruttore
         ' Only a NACK repeats the poll, through nextpolling. After the eleventh NACK the function
         ' gives up. Any reply that is not a known separator type ends it at once.
@@ -43,8 +42,8 @@ Partial Public Class Form1
             Application.DoEvents()
             Risposta = SendHeader(SlaveAddress, "FF", "0ACC00", 500, False, 5) 'Leggi il tipo di separatore
             If CheckNack() Then
-                Counter = Counter + 1
-                If Counter > 10 Then Exit Function
+                NumeroNack = NumeroNack + 1
+                If NumeroNack > 10 Then Exit Function
                 Aspetta(100)
                 GoTo nextpolling
             End If
@@ -92,14 +91,14 @@ nextpolling:
         End If
         ' Unlike the first call, here the result decides whether the update goes on.
         If AspettaFineSpalettamento() = False Then Exit Function
-        For added = 1 To 5
+        For Indice = 1 To 5
             Risposta = SendHeader(SlaveAddress, "FF", "0AE000", 500, False, 5) 'entrare in monitor
             If RxData(0) = Val("&h80") Then Exit For
             Aspetta(50)
         Next
         ' A For loop that finishes without Exit For leaves the counter one past its end. So 6
         ' means all five attempts failed.
-        If added = 6 Then
+        If Indice = 6 Then
             Status_Bar(Color.Red, "Il separatore non vuole entrare in monitor mode")
             aggiornaSeparatoreSPI = False
             Exit Function
@@ -127,9 +126,8 @@ nextpolling:
         Dim LineaAttuale As String = ""
         ' Ends as the last index in Dati, or -1 if the file has no non-empty line.
         Dim NumeroLinee As Integer = -1
-        Dim myregister As String = ""
-        Dim checksum As UInt32 = &H0
-        Dim cksum_ As Integer = 0
+        Dim Indirizzo As String = ""
+        Dim Fallimenti As Integer = 0
         Dim Dati() As String
         ReDim Preserve Dati(0)
         ReDim Dati(-1)
@@ -161,20 +159,20 @@ nextpolling:
 
         Status_Bar(Color.White, "Vecchia versione: " & versionebasso & " " & versionealto & " crc=" & checkcode & " Aggiornamento del separatore " & versionemedio & " in corso.")
 
-        ' cksum_ counts consecutive failures on the current line and is reset only by an 0x80
+        ' Fallimenti counts consecutive failures on the current line and is reset only by an 0x80
         ' reply. No reply, 0x83 and 0x0F each retry the same line after 100 ms, and the fifth
         ' failure in a row aborts.
-        For added = 0 To NumeroLinee 'scrivi il file sulla cpu
+        For Indice = 0 To NumeroLinee 'scrivi il file sulla cpu
 riprova:
             Application.DoEvents()
             ' The first two hex digits of the line plus 5, formatted by HexConv. For example, a
             ' line starting "10" gives 16 + 5 = 21.
-            myregister = HexConv(Val("&H" & Mid(Dati(added), 1, 2)) + 5, 2, False)
-            Risposta = SendHeader(SlaveAddress, "FF", "0AE1" & myregister & Dati(added), 1000, False, 5) 'inserisci dati nel buffer della cpu
+            Indirizzo = HexConv(Val("&H" & Mid(Dati(Indice), 1, 2)) + 5, 2, False)
+            Risposta = SendHeader(SlaveAddress, "FF", "0AE1" & Indirizzo & Dati(Indice), 1000, False, 5) 'inserisci dati nel buffer della cpu
             If Risposta = "" Then
                 Aspetta(100)
-                cksum_ = cksum_ + 1
-                If cksum_ < 5 Then
+                Fallimenti = Fallimenti + 1
+                If Fallimenti < 5 Then
                     GoTo riprova
                 End If
                 Status_Bar(Color.Red, "Il separatore non risponde all'aggiornamento")
@@ -185,8 +183,8 @@ riprova:
             Select Case RxData(0)
 
                 Case Val("&h80")
-                    cksum_ = 0
-                    ProgressBar1.Value = added
+                    Fallimenti = 0
+                    ProgressBar1.Value = Indice
 
                 Case Val("&h81")
                     Status_Bar(Color.Red, "Verificare il file di aggiornamento del separatore. Wrong address")
@@ -200,8 +198,8 @@ riprova:
 
                 Case Val("&h83")
                     Aspetta(100)
-                    cksum_ = cksum_ + 1
-                    If cksum_ < 5 Then
+                    Fallimenti = Fallimenti + 1
+                    If Fallimenti < 5 Then
                         GoTo riprova
                     End If
                     Status_Bar(Color.Red, "Il separatore non si aggiorna. Flash write error")
@@ -219,8 +217,8 @@ riprova:
 
                 Case Val("&h0F")
                     Aspetta(100)
-                    cksum_ = cksum_ + 1
-                    If cksum_ < 5 Then
+                    Fallimenti = Fallimenti + 1
+                    If Fallimenti < 5 Then
                         GoTo riprova
                     End If
                     Status_Bar(Color.Red, "Command or Checksum error")
@@ -235,7 +233,7 @@ riprova:
         ' Sent once, whether or not the write loop completed. The polling below waits for the
         ' separator to answer again.
         Risposta = SendHeader(SlaveAddress, "FF", "0AEA00", 50, False, 1) 'chiusura dell'accesso al flash del separatore (necessario questo pacchetto!)
-        For added = 0 To 10
+        For Indice = 0 To 10
             Application.DoEvents()
             Aspetta(100)
             Risposta = SendHeader(SlaveAddress, "FF", "0AD003000002", 500, False, 5) 'Leggi il codice di controllo del software
@@ -275,7 +273,7 @@ riprova:
             End If
         Next
         ' The loop runs 0 To 10, so the counter is 11 only when no poll returned "80".
-        If added = 11 Then
+        If Indice = 11 Then
             aggiornaSeparatoreSPI = False
         End If
         ProgressBar1.Value = ProgressBar1.Maximum
@@ -289,7 +287,7 @@ cancellabuffer:
     Private Function TestaEco() As Boolean
         Dim ByteToSend() As Byte = {}
         Dim CommandLen As Integer = 0
-        Dim Cmdlet As Integer = 0
+        Dim IndiceByte As Integer = 0
         Dim Ripetizione As Integer = 0
         ScriviNelTerminal(0, " > Imposizione della fine delle trasmissioni del master...")
         ' Eleven bursts of 48 zero bytes, each followed by a 50 ms pause and a flush of both
@@ -302,13 +300,13 @@ cancellabuffer:
                         "00" & "00" & "00" & "00" & "00" & "00" & "00" & "00"
             CommandLen = MyCommand.Length
             ReDim ByteToSend(0)
-            Cmdlet = 0
+            IndiceByte = 0
             ' Each pair of hex digits becomes one byte, so the 96-character string gives 48 bytes.
             For stringaToD = 1 To CommandLen Step 2
                 Dim tempStringa As String = "&H" & Mid$(MyCommand, stringaToD, 2)
-                ReDim Preserve ByteToSend(Cmdlet)
-                ByteToSend(Cmdlet) = CByte(tempStringa)
-                Cmdlet = Cmdlet + 1
+                ReDim Preserve ByteToSend(IndiceByte)
+                ByteToSend(IndiceByte) = CByte(tempStringa)
+                IndiceByte = IndiceByte + 1
             Next
             SerialPort1.DiscardInBuffer()
             SerialPort1.DiscardOutBuffer()
@@ -322,12 +320,12 @@ cancellabuffer:
         MyCommand = "55" & "AA" & "55" & "AA" & "55" & "AA" & "55" & "AA" & "55" & "AA"
         CommandLen = MyCommand.Length
         ReDim ByteToSend(0)
-        Cmdlet = 0
+        IndiceByte = 0
         For stringaToD = 1 To CommandLen Step 2
             Dim tempStringa As String = "&H" & Mid$(MyCommand, stringaToD, 2)
-            ReDim Preserve ByteToSend(Cmdlet)
-            ByteToSend(Cmdlet) = CByte(tempStringa)
-            Cmdlet = Cmdlet + 1
+            ReDim Preserve ByteToSend(IndiceByte)
+            ByteToSend(IndiceByte) = CByte(tempStringa)
+            IndiceByte = IndiceByte + 1
         Next
         SerialPort1.DiscardInBuffer()
         SerialPort1.DiscardOutBuffer()

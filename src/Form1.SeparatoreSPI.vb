@@ -17,33 +17,25 @@ Partial Public Class Form1
     ''' </summary>
     Public Function InserFirmwareSeparatoreSPI(ByVal FileUpgrade As String) As Boolean
         Dim Risp As Boolean = False
-        Dim PrimaRiga() As String
+        Dim Righe() As String
         Dim UnaRiga As String
         Dim SerialNumber As String
-        Dim SerialNumber1 As String
         Dim CHKmem As String
         Dim TipoSeparatore As String
-        Dim TipoSeparatore1 As String
-        Dim appoggio As String
         Dim i As Integer
         Dim fine As Integer
         Dim Indirizzo As String
-        Dim checksum As UInt32
         Dim NackI As Integer
         Dim max As Integer
-        Dim Errato As Boolean
         Dim NomeFileCaricato As String
         If Not SerialPort1.IsOpen Then
             Return Risp
         End If
         Risp = True
         fine = 0
-        SerialNumber1 = ""
         SerialNumber = ""
         TipoSeparatore = ""
         CHKmem = ""
-        TipoSeparatore1 = ""
-        Errato = False
         NomeFileCaricato = ""
 
         AspettaFineSpalettamento()
@@ -66,15 +58,12 @@ Partial Public Class Form1
         Try
             If RxData(0) = Val("&H80") Then
                 TipoSeparatore = Mid(RispostaAscii, 2)
-                TipoSeparatore1 = TipoSeparatore
                 Status_Bar(Color.White, "Firmware del separatore:" + TipoSeparatore)
             Else
                 TipoSeparatore = ""
-                TipoSeparatore1 = ""
             End If
         Catch ex As Exception
             TipoSeparatore = ""
-            TipoSeparatore1 = ""
         End Try
 
 
@@ -119,17 +108,15 @@ Partial Public Class Form1
             GoTo findoptErr
         End If
 
-        appoggio = ""
         ' Starting at -1 makes fine the last index once lines are read. Blank lines are skipped
         ' and take no index.
         fine = -1
         Indirizzo = ""
-        checksum = 0
         NackI = 0
         ' ReDim to -1 leaves an empty array, so the first ReDim Preserve in the loop creates index
         ' 0.
-        ReDim Preserve PrimaRiga(0)
-        ReDim PrimaRiga(-1)
+        ReDim Preserve Righe(0)
+        ReDim Righe(-1)
         Try
             FileOpen(10, FileUpgrade, OpenMode.Input)
         Catch
@@ -144,9 +131,9 @@ Partial Public Class Form1
             UnaRiga = LineInput(10)
             If UnaRiga <> "" Then
                 fine = fine + 1
-                ReDim Preserve PrimaRiga(fine)
+                ReDim Preserve Righe(fine)
                 'La prima lettera dice il tipo di record
-                PrimaRiga(fine) = Mid(UnaRiga, 2)
+                Righe(fine) = Mid(UnaRiga, 2)
                 'Se è d'interesse metto la linea nell'array
             End If
         Loop
@@ -161,8 +148,8 @@ Partial Public Class Form1
         Do While i <= max
             System.Windows.Forms.Application.DoEvents()
             'Cominco a tirar fuori linea per linea, nello stesso formato che si usa per il CardReader Nokia
-            Indirizzo = HexConv(Val("&H" + Mid(PrimaRiga(i), 1, 2)) + 5, 2, False)
-            Risposta = SendHeader(SlaveAddress, "FF", "0AE1" + Indirizzo + PrimaRiga(i), 1000, False, 5)
+            Indirizzo = HexConv(Val("&H" + Mid(Righe(i), 1, 2)) + 5, 2, False)
+            Risposta = SendHeader(SlaveAddress, "FF", "0AE1" + Indirizzo + Righe(i), 1000, False, 5)
             ' An empty reply is retried before RxData(0) is examined, so the Select below only
             ' sees lines that got an answer.
             If Risposta = "" Then
