@@ -344,7 +344,6 @@ uscita:
     End Function
 
     Private Sub SelezionaFwManualmente(Optional ByVal PerInit As String = "", Optional ByVal MyExt As String = "u19")
-        Dim mAppend As Boolean
         OpenFileDialog1.FileName = ""
         OpenFileDialog1.Title = "Selezionare un file per l'upgrade"
         OpenFileDialog1.Filter = "File upgrade (*." & MyExt & ")|*." & MyExt & "|Tutti i file (*.*)|*.*"

@@ -7,7 +7,7 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
 
-    '''''''''''''''''''''''''''''''''3'''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     '
     '   Routine per comunicare con tutti i trascinatori
 #Region "ComunicazioniEOS"

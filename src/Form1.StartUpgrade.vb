@@ -542,24 +542,24 @@ fine:
 
 
 
-        Dim ss As String = ""
+        Dim Riga As String = ""
         Dim pezzi() As String = {}
-        Dim s1 As Integer = FreeFile()
-        FileOpen(s1, fullListFile, OpenMode.Input)
-        Do Until EOF(s1)
-            ss = LineInput(s1)
+        Dim Fnum As Integer = FreeFile()
+        FileOpen(Fnum, fullListFile, OpenMode.Input)
+        Do Until EOF(Fnum)
+            Riga = LineInput(Fnum)
 
-            If ss Like "'*" Then
+            If Riga Like "'*" Then
                 'commento
             Else
                 ' pezzi starts empty, with UBound -1, so the first line ends up at index 0.
                 ReDim Preserve pezzi(0 To UBound(pezzi) + 1)
 
-                pezzi(UBound(pezzi)) = ss
+                pezzi(UBound(pezzi)) = Riga
 
             End If
         Loop
-        FileClose(s1)
+        FileClose(Fnum)
 
 
         For l1 = 0 To UBound(pezzi) - 1

@@ -269,7 +269,6 @@ Partial Public Class Form1
                              num_tentativi_cctalk As Integer) As Boolean
         Dim productCode As String = ""
         Dim fw As String = ""
-        Dim indirizzoHex_str As String = indirizzoHex
         Dim ritardo_frenata As Integer = 0
 
         ' A positive count is lowered by one before reaching SendHeader, so 2 gives 1 and 3 gives
@@ -281,7 +280,7 @@ Partial Public Class Form1
         End If
 
         Aspetta(50)
-        Risposta = SendHeader(indirizzoHex_str, "F4", "", 500, False, num_tentativi_cctalk)
+        Risposta = SendHeader(indirizzoHex, "F4", "", 500, False, num_tentativi_cctalk)
         ' At address 35 a missing product-code reply marks a device in boot, and the caller treats
         ' that as the bootloader case.
         If Risposta = "" Then
@@ -298,7 +297,7 @@ Partial Public Class Form1
         End If
 
         Aspetta(50)
-        Risposta = SendHeader(indirizzoHex_str, "F1", "", 500, False, num_tentativi_cctalk)
+        Risposta = SendHeader(indirizzoHex, "F1", "", 500, False, num_tentativi_cctalk)
         If Risposta <> "" Then
             Try
                 fw = RispostaAscii
@@ -309,20 +308,20 @@ Partial Public Class Form1
         Aspetta(50)
         ' The braking delay is two bytes, high byte from D7 03 and low byte from D7 04. Example: 1
         ' and 44 give 300. It stays 0 if the first read returns no data.
-        Risposta = SendHeader(indirizzoHex_str, "D7", "03", 500, False, num_tentativi_cctalk)
+        Risposta = SendHeader(indirizzoHex, "D7", "03", 500, False, num_tentativi_cctalk)
         If lenParteDati > 0 Then
             ritardo_frenata = RxData(0)
             ritardo_frenata = ritardo_frenata * 256
 
             Aspetta(50)
-            Risposta = SendHeader(indirizzoHex_str, "D7", "04", 500, False, num_tentativi_cctalk)
+            Risposta = SendHeader(indirizzoHex, "D7", "04", 500, False, num_tentativi_cctalk)
             If lenParteDati > 0 Then
                 ritardo_frenata = ritardo_frenata + RxData(0)
             End If
         End If
 
         ' --- OK
-        device.indirizzoHex = indirizzoHex_str
+        device.indirizzoHex = indirizzoHex
         device.productCode = productCode
         device.fw = fw
         device.ritardo_frenata = ritardo_frenata
