@@ -376,17 +376,17 @@ fine:
 
                         ' Erases 2499805184..2499870719, a 65536-byte area, and writing starts at
                         ' its first address.
-                        flagOk = Erase_Flash_Esterna_Monitor_ARM_H7(2499805184, 2499870719, 30000)
+                        flagOk = Erase_Flash_Esterna_Monitor_ARM_H7(INDIRIZZO_AREA_LOGO, 2499870719, 30000)
                         If flagOk Then
                             percentuale = 1
-                            indirizzoDaScrivere = 2499805184
+                            indirizzoDaScrivere = INDIRIZZO_AREA_LOGO
                             iState = 2
                         Else
                             iState = 99
                         End If
 
                     Case 2
-                        indirizzoDaScrivere = 2499805184
+                        indirizzoDaScrivere = INDIRIZZO_AREA_LOGO
                         nByteLetti = 0
                         Log.Msg("Start scritture...", True)
                         myCroDebug.SetTimeoutMs(250)
