@@ -160,7 +160,7 @@ Partial Public Class Form1
     End Sub
 
     Private Function ForzaUpgrade() As Boolean
-        Dim Risposta As Boolean
+        Dim Esito As Boolean
         ForzaUpgrade = False
 
         If SerialPort1.IsOpen = False Then
@@ -192,36 +192,36 @@ Partial Public Class Form1
         If NonRisponde Then 'Controllo se la scheda risponde
             GoTo uscita
         End If
-        ' Firmware, then logo, then images, each only if the previous step succeeded. Risposta
+        ' Firmware, then logo, then images, each only if the previous step succeeded. Esito
         ' starts True, so logo and images still run when no firmware is requested.
         If pacchettoCMT.aggiornamentoLogo Or pacchettoCMT.aggiornamentoImmagini Then
-            Risposta = True
-            If pacchettoCMT.aggiornamentoFw Then Risposta = InserFirmware(False)
-            If Risposta And pacchettoCMT.aggiornamentoLogo Then
+            Esito = True
+            If pacchettoCMT.aggiornamentoFw Then Esito = InserFirmware(False)
+            If Esito And pacchettoCMT.aggiornamentoLogo Then
                 TitoloScheda.Text = EstraiFile(pacchettoCMT.file_logo)
-                Risposta = ScriviLogoH7(pacchettoCMT.file_logo, -1)
+                Esito = ScriviLogoH7(pacchettoCMT.file_logo, -1)
             End If
-            If Risposta And pacchettoCMT.aggiornamentoImmagini Then
+            If Esito And pacchettoCMT.aggiornamentoImmagini Then
                 TitoloScheda.Text = ""
-                Risposta = ScriviImmaginiH7(pacchettoCMT.path_immagini, -1, False)
+                Esito = ScriviImmaginiH7(pacchettoCMT.path_immagini, -1, False)
             End If
             ' The restart is sent only after every requested step succeeded.
-            If Risposta Then
+            If Esito Then
                 Log.Msg("Restart!", True)
                 Tx_Monitor_X()
                 Status_Bar(Color.Green, "Restart...")
 
                 Aspetta(1000)
             End If
-            If Risposta Then
+            If Esito Then
                 Status_Bar(Color.Green, "Procedure completed: Ok!")
             Else
                 Status_Bar(Color.Red, "Error!")
             End If
         Else
-            Risposta = InserFirmware(True)
+            Esito = InserFirmware(True)
         End If
-        ForzaUpgrade = Risposta
+        ForzaUpgrade = Esito
         SonoMaster = False
         ' Reached only when the board answered; the jumps to uscita leave SonoMaster and the baud
         ' rate as they are.
@@ -467,7 +467,7 @@ uscita:
             Dim LenEffettiva As Integer = 0
             Dim NBT As Integer = 0
             Dim StartFound As Integer = 0
-            Dim Buffer() As Byte = Nothing
+            Dim ByteLetti() As Byte = Nothing
             flag_ho_ricevuto_eco_tx = False
 
             Dim Multiply_Factor As Integer = 1 ' da impostare ad uno per altre rogrammazioni
@@ -476,10 +476,10 @@ uscita:
                 If SerialPort1.BytesToRead Then
                     Try
                         ByteToSend = SerialPort1.ReadByte
-                        ReDim Preserve Buffer(NBT)
-                        Buffer(NBT) = ByteToSend
-                        tmp = Buffer
-                        ByteHx = HexConv(Buffer(NBT), 2, False)
+                        ReDim Preserve ByteLetti(NBT)
+                        ByteLetti(NBT) = ByteToSend
+                        tmp = ByteLetti
+                        ByteHx = HexConv(ByteLetti(NBT), 2, False)
                         RispostaHx += ByteHx
                         LenParteDatiStr = LenParteDatiStr & ByteHx & " "
                         If StartFound Then

@@ -355,16 +355,16 @@ findoptErr:
 #End Region
 
 #Region "Trasmette un messaggio al monitor"
-    Private Function TxMsgAlMonitor(ByVal TxByte() As Byte, ByVal txSize As Integer, ByRef RxByte() As Byte, ByRef rxSize As Integer) As Boolean
+    Private Function TxMsgAlMonitor(ByVal TxByte() As Byte, ByVal txSize As Integer, ByRef ByteRicevuti() As Byte, ByRef rxSize As Integer) As Boolean
         'TxByte()--> byte da inviare
         'txSize-->numero di byte da inviare
-        'RxByte()-->byte ricevuti come risposta
+        'ByteRicevuti()-->byte ricevuti come risposta
         'rxSize-->numero di byte ricevuti come risposta
         'Pulisco il buffer della seriale
         Try
-            ' The buffers are cleared and RxByte reset so stale bytes cannot be taken as part of
-            ' this reply.
-            RxByte = Nothing
+            ' The buffers are cleared and ByteRicevuti reset so stale bytes cannot be taken as part
+            ' of this reply.
+            ByteRicevuti = Nothing
             rxSize = 0
             SerialPort1.DiscardInBuffer()
             SerialPort1.DiscardOutBuffer()
@@ -393,8 +393,8 @@ findoptErr:
                     ' With local echo on, the first txSize bytes read are the echo of what was
                     ' sent and are dropped. Only the bytes after them count as the reply.
                     If Not CheckBoxLocalEcho.Checked Or Trasmessi > txSize Then
-                        ReDim Preserve RxByte(rxSize)
-                        RxByte(rxSize) = Letto
+                        ReDim Preserve ByteRicevuti(rxSize)
+                        ByteRicevuti(rxSize) = Letto
                         rxSize = rxSize + 1
                     Else
 
@@ -406,7 +406,7 @@ findoptErr:
                 '27/07/2017
                 AppoggioChar = ""
                 For i = 0 To rxSize - 1
-                    AppoggioChar = AppoggioChar & HexConv(RxByte(i), 2, False)
+                    AppoggioChar = AppoggioChar & HexConv(ByteRicevuti(i), 2, False)
                 Next
                 ScriviNelTerminal(0, " < " & AppoggioChar)
             Else
@@ -443,7 +443,7 @@ ErrorHandler1:
             ' "?" stays the result when no reply reaches 9 bytes. Otherwise every received byte
             ' becomes one character of checkcode.
             checkcode = "?"
-            Dim RxData() As Byte = Nothing
+            Dim ByteRicevuti() As Byte = Nothing
             Dim rsize As Integer = 0
 
             Dim btemp(99) As Byte
@@ -456,7 +456,7 @@ ErrorHandler1:
             For i = 0 To 2
                 rsize = 0
                 'Cerco se c'è MDB alla 9600
-                If TxMsgAlMonitor(btemp, 1, RxData, rsize) Then
+                If TxMsgAlMonitor(btemp, 1, ByteRicevuti, rsize) Then
                     'Le schede RT Code controllato da 2, hanno una risposta da 9 a 16
                     ' 01-09-09-2017
                     'Le schede RT Code controllato da 2, hanno una risposta da 11 a 16
@@ -483,7 +483,7 @@ ErrorHandler1:
 
                         Try
                             For z As Integer = 0 To rsize - 1
-                                checkcode = checkcode + Chr(RxData(z))
+                                checkcode = checkcode + Chr(ByteRicevuti(z))
                             Next
                         Catch ex As Exception
 
