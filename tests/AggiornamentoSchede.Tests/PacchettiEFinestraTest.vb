@@ -6,6 +6,8 @@ Public Class PacchettiEFinestraTest
 
     <Fact>
     Public Sub ProduceEPoiAcquisisceUnPacchetto()
+        ' Programma già aperto: il "Sì" va alla domanda di produzione, non a quella d'avvio
+        Avvia()
         Dim Origine As String = CreaPacchetto("hopper da spedire", True, "configurazione delle programmazioni.txt", "HOPPER-03=hopper_da_spedire.u19")
         Dim Vecchio As String = CreaPacchetto("hopper vecchio", True)
         Dim Desktop As String = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
