@@ -281,7 +281,7 @@ uscita:
             Try
                 SerialPort1.Open()
             Catch ex As Exception
-                Status_Bar(Drawing.Color.Red, "Impossibile aprire la " & SerialPort1.PortName)
+                Status_Bar(Color.Red, "Impossibile aprire la " & SerialPort1.PortName)
                 NonRisponde = True
                 Exit Function
             End Try
